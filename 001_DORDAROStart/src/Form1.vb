@@ -1,0 +1,97 @@
+Option Strict Off
+Public Class Form1
+    Dim m_startparam                    As String = ""
+
+    Private Sub Form1_Load(ByVal sender As System.Object, _
+                           ByVal e As System.EventArgs) Handles Me.Load
+        Try
+
+
+            fct_start()
+
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Sub fct_start()
+
+        Try
+            Dim startparams                 As String = ""
+            For Each commandLineArg As String In My.Application.CommandLineArgs
+                ' Arguments are joined with no separator, so "a" "b" becomes "ab", and the manager
+                ' receives one run-together string.
+                startparams = startparams & commandLineArg
+            Next
+            If startparams = "" Then
+                MsgBox("Der Updatemanager wurde nicht korrekt gestartet!")
+                Me.Close()
+                End
+            End If
+            m_startparam = startparams
+
+            Dim lStr1       = "DORDARO.exe"
+            Dim isUpdate    = False
+            Dim copyCount   As Integer = 0
+            While isUpdate = False
+
+                copyCount = copyCount + 1
+                ' After 1000 failed copies the source and target paths are shown, and whatever
+                ' executable is already in place is still started.
+                If copyCount > 1000 Then
+                    MsgBox(Application.StartupPath & "\UPDATE\" & lStr1 & vbNewLine & vbNewLine & Application.StartupPath & "\" & lStr1)
+                    Exit While
+                End If
+
+                ' There is no delay between attempts; this keeps the window painting while the
+                ' copy keeps failing, for example while the target file is still locked.
+                Application.DoEvents()
+
+                Try
+                    FileCopy(Application.StartupPath & "\UPDATE\" & lStr1, _
+                             Application.StartupPath & "\" & lStr1)
+                    isUpdate = True
+
+                Catch ex As Exception
+
+                End Try
+
+            End While
+            fct_start_DORDARO()
+        Catch ex As Exception
+        End Try
+        End
+    End Sub
+
+    Public Sub fct_start_DORDARO()
+        ' If the executable is missing nothing is started; the caller still ends the process.
+        If IO.File.Exists(Application.StartupPath + "\DORDARO.exe") Then
+            Dim tmpFile As String = ""
+            Dim tmpProj As String = ""
+            Cursor.Current = Cursors.WaitCursor
+
+            Try
+                tmpFile = m_startparam
+            Catch
+
+            End Try
+
+            ' Use ProcessStartInfo class
+            Dim startInfo          As New ProcessStartInfo()
+
+            startInfo.FileName      = Application.StartupPath + "\DORDARO.exe"
+            startInfo.Arguments     = tmpFile
+
+            ' Start the process.
+
+            startInfo.WindowStyle = ProcessWindowStyle.Hidden
+            Try
+                Process.Start(startInfo)
+            Catch mex As Exception
+                MsgBox(mex.Message, MsgBoxStyle.Critical)
+            End Try
+            Cursor.Current = Cursors.Default
+
+        End If
+    End Sub
+
+End Class
