@@ -18,7 +18,7 @@ Public Class DORDARO
             m_url_pass = "YOUR_URL_PASSWORD"
             m_file_state = "Status.txt"
             m_file_rights = "Freischaltung.txt"
-            m_URLServer = "https://update.vendor.example/download/jalnodor/"
+            m_URLServer = My.Settings.URLServer
 
             Me.Text = "JALNODOR Updatemanager " & Application.ProductVersion & " (" & m_version_date & ")"
 
@@ -258,7 +258,7 @@ Public Class DORDARO
 
                     If DGV.Rows(i).Cells("check").Value = True Then
 
-                        Dim m_url As String = CStr(DGV.Rows(i).Cells("URL").Value)
+                        Dim m_url As String = CStr(DGV.Rows(i).Cells("url").Value)
                         Dim m_type As String = CStr(DGV.Rows(i).Cells("type").Value)
                         Dim m_file As String = m_path_download & System.IO.Path.GetFileName(m_url)
 
@@ -962,7 +962,7 @@ Public Class DORDARO
 
         With DGV
             .Columns.Item("type").Visible = False
-            .Columns.Item("URL").Visible = False
+            .Columns.Item("url").Visible = False
 
             .Columns.Item("check").Width = 40
             .Columns.Item("title").Width = 200

@@ -1,0 +1,9 @@
+' STAND-IN for the main program JALNODOR.exe, which an install starts again afterwards: it writes
+' the arguments it was started with, joined by spaces, to JALNODOR_args.txt beside itself.
+Module JALNODOR
+
+    Sub Main(ByVal args As String())
+        System.IO.File.WriteAllText(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "JALNODOR_args.txt"), String.Join(" ", args))
+    End Sub
+
+End Module
