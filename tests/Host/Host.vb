@@ -4,7 +4,7 @@
 '   click:TEXT  a ribbon button, once it is enabled     orb            a click on the ribbon's orb
 '   menu:TEXT   an item of the orb menu                  cell:ROW:COL   a click in a grid cell
 '   close       closes the main window                   dump           logs what the windows show
-'   exit        ends the process
+'   exit        ends the process                     wait:TEXT      until the protocol holds TEXT
 ' A step waits until no search or install runs (m_close_ok), except click steps that start with "!".
 Imports System.IO
 Imports System.Reflection
@@ -72,6 +72,9 @@ Module Host
                         ClickAt(ribbon, bounds.X + bounds.Width \ 2, bounds.Y + bounds.Height \ 2)
                     End If
                 Next
+            Case "wait"
+                Dim prot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORDARO_Prot.txt")
+                If Not File.Exists(prot) OrElse Not File.ReadAllText(prot).Contains(parts(1)) Then Return
             Case "orb"
                 ClickAt(ribbon, 20, 12)
             Case "menu"
