@@ -56,6 +56,16 @@ Public Class Install
         Return If(File.Exists(logFile), File.ReadAllLines(logFile), New String() {})
     End Function
 
+    'The text of a file that another process writes, once it is there
+    Public Function Await(ByVal file As String) As String
+        For n = 1 To 100
+            If IO.File.Exists(Path.Combine(Dir, file)) AndAlso New FileInfo(Path.Combine(Dir, file)).Length > 0 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Threading.Thread.Sleep(100)
+        Return Text(file)
+    End Function
+
     Public Function Text(ByVal file As String) As String
         Return IO.File.ReadAllText(Path.Combine(Dir, file))
     End Function
@@ -72,14 +82,14 @@ Public Class Install
     End Function
 
     'An update of a category on the server: version/Build_date with rights, infos and its ZIP
-    Public Sub AddUpdate(ByVal category As String, ByVal version As String, ByVal build As String, ByVal rights As String, ByVal zipName As String, ByVal entry As String, ByVal content As String)
+    Public Sub AddUpdate(ByVal category As String, ByVal version As String, ByVal build As String, ByVal rights As String, ByVal zipName As String, ByVal entry As String, ByVal content As Byte())
         Dim folder = Path.Combine(Dir, "server/download", category, version, build)
         Directory.CreateDirectory(folder)
         File.WriteAllText(Path.Combine(folder, "Freischaltung.txt"), rights)
         File.WriteAllText(Path.Combine(folder, "Status.txt"), "<Typ>Update " & version & "</Typ><Klassifikation>empfohlen</Klassifikation><Titel>" & category & "</Titel><Kurzbeschreibung>Neu in " & version & "</Kurzbeschreibung><Beschreibung>Details</Beschreibung><Link>http://info.example/" & category & "</Link>")
         Using zip = ZipFile.Open(Path.Combine(folder, zipName), ZipArchiveMode.Create)
-            Using w As New StreamWriter(zip.CreateEntry(entry).Open())
-                w.Write(content)
+            Using w = zip.CreateEntry(entry).Open()
+                w.Write(content, 0, content.Length)
             End Using
         End Using
     End Sub

@@ -7,12 +7,8 @@ Public Class StartTests
         Directory.CreateDirectory(Path.Combine(i.Dir, "UPDATE"))
         File.Copy(Path.Combine(Install.Build, "stubs/JALNODOR.exe"), Path.Combine(i.Dir, "UPDATE/DORDARO.exe"))
         i.Exec("mono", "DORDAROStart.exe 12345@x@y@1 @DE", Nothing)
-        For n = 1 To 100
-            If File.Exists(Path.Combine(i.Dir, "JALNODOR_args.txt")) Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
+        Assert.Equal("12345@x@y@1@DE", i.Await("JALNODOR_args.txt"))
         Assert.Equal(File.ReadAllBytes(Path.Combine(i.Dir, "UPDATE/DORDARO.exe")), File.ReadAllBytes(Path.Combine(i.Dir, "DORDARO.exe")))
-        Assert.Equal("12345@x@y@1@DE", i.Text("JALNODOR_args.txt"))
     End Sub
 
     <Fact>

@@ -5,21 +5,23 @@
 '   menu:TEXT   an item of the orb menu                  cell:ROW:COL   a click in a grid cell
 '   close       closes the main window                   dump           logs what the windows show
 '   exit        ends the process                     wait:TEXT      until the protocol holds TEXT
-' A step waits until no search or install runs (m_close_ok), except click steps that start with "!".
+'   busy        until a search or install runs
+' A step waits until no search or install runs (m_close_ok), except steps that start with "!".
+' Steps run from the window's message loop, so that a message box they open is answered.
 Imports System.IO
 Imports System.Reflection
 Imports System.Windows.Forms
 
 Module Host
     Private target As Assembly
-    Private steps As New Queue(Of String)
+    Private steps As New List(Of String)
     Private log As String
 
     <STAThread()>
     Sub Main(ByVal args As String())
         log = Environment.GetEnvironmentVariable("HOST_LOG")
         For Each s In (Environment.GetEnvironmentVariable("HOST_STEPS") & "").Split(";"c)
-            If s <> "" Then steps.Enqueue(s)
+            If s <> "" Then steps.Add(s)
         Next
         target = Assembly.Load(Path.GetFileNameWithoutExtension(Environment.GetEnvironmentVariable("HOST_TARGET")))
         Dim timer As New Timer With {.Interval = 20}
@@ -54,27 +56,44 @@ Module Host
                 Return
             End If
         Next
-        If steps.Count = 0 Then Return
-        Dim stepText = steps.Peek()
-        Dim busy = Not stepText.StartsWith("!") AndAlso target.GetType("DORDARO.globalfunctions") IsNot Nothing AndAlso Not CBool(Field("DORDARO.globalfunctions", "m_close_ok"))
-        If busy Then Return
+        While steps.Count > 0
+            Dim stepText = steps(0)
+            If Not Ready(stepText) Then Return
+            steps.RemoveAt(0)
+            Dim parts = stepText.TrimStart("!"c).Split(":"c)
+            MainForm().BeginInvoke(New Action(Sub() RunStep(parts)))
+        End While
+    End Sub
+
+    Private Function Busy() As Boolean
+        Return target.GetType("DORDARO.globalfunctions") IsNot Nothing AndAlso Not CBool(Field("DORDARO.globalfunctions", "m_close_ok"))
+    End Function
+
+    Private Function Ready(ByVal stepText As String) As Boolean
         Dim parts = stepText.TrimStart("!"c).Split(":"c)
+        If stepText = "busy" Then Return Busy()
+        If Not stepText.StartsWith("!") AndAlso Busy() Then Return False
+        If parts(0) = "wait" Then
+            Dim prot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORDARO_Prot.txt")
+            Return File.Exists(prot) AndAlso File.ReadAllText(prot).Contains(parts(1))
+        End If
+        If parts(0) = "click" Then Return Button(parts(1)).Enabled
+        Return True
+    End Function
+
+    Private Function Button(ByVal text As String) As RibbonButton
+        Dim ribbon = CType(Field(Nothing, "_Ribbon1", MainForm()), Ribbon)
+        Return ribbon.Tabs(0).Panels(0).Items.Cast(Of RibbonButton).First(Function(b) b.Text = text)
+    End Function
+
+    Private Sub RunStep(ByVal parts As String())
         Dim form = MainForm()
         Dim ribbon = If(form Is Nothing, Nothing, CType(Field(Nothing, "_Ribbon1", form), Ribbon))
         Select Case parts(0)
             Case "click"
-                For Each item In ribbon.Tabs(0).Panels(0).Items
-                    Dim button = CType(item, RibbonButton)
-                    If button.Text = parts(1) Then
-                        If Not button.Enabled Then Return
-                        ribbon.Refresh()
-                        Dim bounds = CType(Field(Nothing, "Bounds", button), Drawing.Rectangle)
-                        ClickAt(ribbon, bounds.X + bounds.Width \ 2, bounds.Y + bounds.Height \ 2)
-                    End If
-                Next
-            Case "wait"
-                Dim prot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DORDARO_Prot.txt")
-                If Not File.Exists(prot) OrElse Not File.ReadAllText(prot).Contains(parts(1)) Then Return
+                ribbon.Refresh()
+                Dim bounds = CType(Field(Nothing, "Bounds", Button(parts(1))), Drawing.Rectangle)
+                ClickAt(ribbon, bounds.X + bounds.Width \ 2, bounds.Y + bounds.Height \ 2)
             Case "orb"
                 ClickAt(ribbon, 20, 12)
             Case "menu"
@@ -92,7 +111,6 @@ Module Host
                 Write("END")
                 Environment.Exit(0)
         End Select
-        steps.Dequeue()
     End Sub
 
     Private Sub ClickAt(ByVal ribbon As Ribbon, ByVal x As Integer, ByVal y As Integer)
@@ -124,12 +142,12 @@ Module Host
                 For Each c As DataGridViewCell In r.Cells
                     cells.Add(CStr(c.Value))
                 Next
-                Write("ROW " & String.Join("|", cells) & " back=" & r.DefaultCellStyle.BackColor.Name)
+                Write("ROW " & String.Join("|", cells).Replace(vbCr, "").Replace(vbLf, "\n") & " back=" & r.DefaultCellStyle.BackColor.Name)
             Next
         End If
         For Each name In {"m_FormProt", "m_JALNODOR_popup"}
             Dim other = CType(Field(Nothing, name, MyForms()), Form)
-            If other IsNot Nothing Then Write("FORM " & name & " text=" & other.Text & " rtb=" & CType(Field(Nothing, "_RTB", other), RichTextBox).Text.Replace(vbLf, "\n"))
+            If other IsNot Nothing Then Write("FORM " & name & " text=" & other.Text & " rtb=" & CType(Field(Nothing, "_RTB", other), RichTextBox).Text.Replace(vbCr, "").Replace(vbLf, "\n"))
         Next
     End Sub
 
