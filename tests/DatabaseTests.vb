@@ -1,0 +1,104 @@
+Imports System.Drawing
+Imports DORDARO
+Imports SOLTENIA
+Imports SOLTENIA.Database.System.OLEDB
+
+'Jobs 3, 4 and 11: theme colours from KS1ini, the start without arguments, SOLTENIA's OLEDBAccess
+'and SQL_Parser, over the OleDb stand-in
+Public Class DatabaseTests
+
+    <Fact>
+    Public Sub The_theme_in_KS1ini_colours_the_window_and_the_ribbon()
+        Dim log = New Install(theme:="Office 2017").Host("DORDARO.exe", Install.Args(), "dump", "exit")
+        Assert.Contains("RIBBON back=" & Color.FromArgb(0, 120, 215).ToArgb & " panel=" & Color.White.ToArgb, log)
+        Assert.Contains("FORMBACK " & Color.White.ToArgb, log)
+
+        log = New Install(theme:="Manuell").Host("DORDARO.exe", Install.Args(), "dump", "exit")
+        Assert.Contains("RIBBON back=" & Color.FromArgb(191, 219, 255).ToArgb & " panel=" & Color.Black.ToArgb, log)
+        Assert.Contains("FORMBACK " & Color.FromArgb(227, 239, 255).ToArgb, log)
+    End Sub
+
+    <Fact>
+    Public Sub ShadeColor_clamps_each_channel()
+        Assert.Equal(Color.FromArgb(255, 238, 0), New JALNODOR_Colorization().ShadeColor(Color.FromArgb(250, 198, 0), 1.2))
+    End Sub
+
+    <Fact>
+    Public Sub Without_arguments_the_licence_check_refuses_without_a_key_in_Access_and_server_form()
+        For Each useSqlServer In {"0", "1"}
+            Dim log = New Install(useSqlServer:=useSqlServer).Host("DORDARO.exe", "")
+            Assert.Equal({"MSG Der Updatemanager konnte keine Verbindung zur Datenbank aufbauen"}, log.Where(Function(l) l.StartsWith("MSG ")))
+        Next
+    End Sub
+
+    'The OleDb stand-in's classes that DORDARO holds
+    Private Shared Function OleDb(ByVal name As String) As Object
+        Return Activator.CreateInstance(GetType(OLEDBAccess).Assembly.GetType("System.Data.OleDb." & name))
+    End Function
+
+    Private Shared Function NewDatabase() As OLEDBAccess
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".mdb")
+        IO.File.WriteAllBytes(file, New Byte() {})
+        Dim db As New OLEDBAccess("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & file & ";")
+        db.ExecuteSQLStaple("CREATE TABLE Kunden (ID INTEGER PRIMARY KEY, Name TEXT, Umsatz REAL, Aktiv BOOLEAN);" &
+                            "INSERT INTO Kunden VALUES (1, 'Alpha', 10.5, 1);INSERT INTO Kunden VALUES (2, 'Beta', 20, 0)")
+        Return db
+    End Function
+
+    <Fact>
+    Public Sub OLEDBAccess_reads_over_the_stand_in()
+        Dim db = NewDatabase()
+        Assert.Equal("Beta", db.getvaluestring("Kunden", "Name", "ID = 2"))
+        Assert.Equal(10.5, db.getvaluenumeric("Kunden", "Umsatz", "ID = 1"))
+        Assert.True(db.getvaluebool("Kunden", "Aktiv", "ID = 1"))
+        Assert.Equal(20, db.getmax("Kunden", "Umsatz"))
+        Assert.Equal(10.5, db.getmin("Kunden", "Umsatz"))
+        Assert.Equal(2, db.count("Kunden", "ID"))
+        Assert.True(db.FieldExists("Kunden", "Name"))
+        Assert.False(db.FieldExists("Kunden", "Fehlt"))
+        Dim da = OleDb("OleDbDataAdapter"), ds As New DataSet, cb = OleDb("OleDbCommandBuilder")
+        Assert.True(db.GetTableStructure(da, ds, cb, "Kunden"))
+        Assert.Equal(4, ds.Tables(0).Columns.Count)
+        Dim rows As Integer
+        Assert.True(db.FillDataSet("SELECT * FROM Kunden", rows, ds, "K"))
+        Assert.Equal(2, rows)
+        Assert.Equal(2, db.FillDataSet("SELECT * FROM Kunden").Tables("KS1TempTable").Rows.Count)
+        Dim table As New DataTable
+        Assert.True(db.FillDataTable("SELECT Name FROM Kunden", table, "N"))
+        Assert.Equal("N", table.TableName)
+        Assert.Equal(1, db.FillDataTable2("SELECT * FROM Kunden WHERE Aktiv = TRUE").GetRows)
+    End Sub
+
+    Private Shared Function Server(ByVal sql As String, Optional ByVal type As String = "") As String
+        Dim connection = "Provider=SQLOLEDB;Data Source=srv;Initial Catalog=J;"
+        Return New SQL_Parser(connection, "db_dks1main_", "db_dks1archiv_", "db_dtext_", "", "", "", type).Convert_SQL_to_SQLServer(sql, connection, type)
+    End Function
+
+    <Fact>
+    Public Sub SQL_Parser_rewrites_Access_functions_for_SQL_Server()
+        Assert.Equal("SELECT CASE WHEN a=1 THEN 'x' ELSE 'y' END  AS b FROM db_dks1main_T", Server("SELECT IIF(a=1,'x','y') AS b FROM T"))
+        Assert.Equal("SELECT CHARINDEX('x',Name) FROM db_dks1main_T", Server("SELECT INSTR(Name,'x') FROM T"))
+        Assert.Equal("SELECT CONVERT(datetime,CAST(d as date),104) FROM db_dks1main_T", Server("SELECT CDATE(d) FROM T"))
+        Assert.Equal("SELECT CONVERT(nvarchar,a), UPPER(b), LTRIM(c) FROM db_dks1main_T WHERE f = 1 AND g = 'TRUE' AND h = 0", Server("SELECT CSTR(a), UCASE(b), TRIM(c) FROM T WHERE f = TRUE AND g = 'TRUE' AND h = FALSE"))
+        Assert.Equal("SELECT * FROM OPENROWSET('Microsoft.Jet.OLEDB.4.0','x.mdb';'admin';'',Kunden)", Server("SELECT * FROM Kunden IN 'x.mdb'"))
+    End Sub
+
+    <Fact>
+    Public Sub SQL_Parser_prefixes_tables_by_statement_and_connection_type()
+        Assert.Equal("UPDATE db_dks1main_T SET a = 1", Server("UPDATE T SET a = 1"))
+        Assert.Equal("INSERT INTO db_dks1main_T (a) VALUES (1)", Server("INSERT INTO T (a) VALUES (1)"))
+        Assert.Equal("SELECT * FROM db_dks1main_A INNER JOIN db_dks1main_B ON A.x = B.x", Server("SELECT * FROM A INNER JOIN B ON A.x = B.x"))
+        Assert.Equal("CREATE TABLE db_dks1main_T (ID int PRIMARY KEY )", Server("CREATE TABLE T (ID int PRIMARY KEY )"))
+        Assert.Equal("ALTER TABLE db_dks1main_T ADD c int", Server("ALTER TABLE T ADD c int"))
+        Assert.Equal("DROP TABLE db_dks1main_T", Server("DROP TABLE T"))
+        Assert.Equal("SELECT * FROM db_dks1archiv_T", Server("SELECT * FROM T", "archiv"))
+        Assert.Equal("SELECT * FROM db_dtext_T", Server("SELECT * FROM T", "text"))
+        Assert.Equal("SELECT * FROM T", Server("SELECT * FROM T", "system"))
+        Assert.Equal("SELECT[USER], [KEY] FROM T", Server("SELECT USER, KEY FROM T", "none"))
+        Dim access = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=x.mdb;"
+        Assert.Equal("SELECT IIF(a,1,2) FROM T", New SQL_Parser(access, "", "", "", "", "", "", "").Convert_SQL_to_SQLServer("SELECT IIF(a,1,2) FROM T", access, ""))
+        Dim mysql = "Driver={MySQL ODBC};Server=s;"
+        Assert.Equal("SELECT TRUE FROM T", New SQL_Parser(mysql, "p_", "", "", "", "", "", "").Convert_SQL_to_SQLServer("SELECT TRUE FROM T", mysql, ""))
+    End Sub
+
+End Class
