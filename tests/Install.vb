@@ -7,7 +7,6 @@ Public Class Install
     Public Shared ReadOnly Build As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ".."))
     Public Shared ReadOnly Repo As String = Path.GetFullPath(Path.Combine(Build, ".."))
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "dordaro_" & Guid.NewGuid.ToString("N"))
-    Public ReadOnly Steps As New List(Of String)
     Public Server As Process
 
     Public Sub New(Optional ByVal theme As String = "JALNODOR Blue", Optional ByVal useSqlServer As String = "0")
@@ -32,8 +31,6 @@ Public Class Install
     Public Function Exec(ByVal file As String, ByVal arguments As String, ByVal env As Dictionary(Of String, String), Optional ByVal seconds As Integer = 60) As Integer
         Dim info As New ProcessStartInfo(file, arguments) With {.UseShellExecute = False, .WorkingDirectory = Dir}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
-        info.EnvironmentVariables("BROWSER_LOG") = Path.Combine(Dir, "browser.log")
-        info.EnvironmentVariables("PATH") = Path.Combine(Repo, "stubs/browser") & ":" & Environment.GetEnvironmentVariable("PATH")
         If env IsNot Nothing Then
             For Each kv In env
                 info.EnvironmentVariables(kv.Key) = kv.Value
