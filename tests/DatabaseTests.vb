@@ -69,6 +69,54 @@ Public Class DatabaseTests
         Assert.Equal(1, db.FillDataTable2("SELECT * FROM Kunden WHERE Aktiv = TRUE").GetRows)
     End Sub
 
+    'The texts of the message boxes that the calls show; each is closed at once, so that none stops the run
+    Private Shared Function Messages(ByVal calls As Action) As List(Of String)
+        Dim shown As New List(Of String)
+        Dim timer As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray
+                                       shown.Add(CStr(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
+                                       f.Close()
+                                   Next
+                               End Sub
+        timer.Start()
+        calls()
+        timer.Dispose()
+        Return shown
+    End Function
+
+    <Fact>
+    Public Sub OLEDBAccess_writes_and_updates_a_data_set_over_the_stand_in()
+        Dim db = NewDatabase()
+        Assert.Empty(Messages(Sub()
+                                  Assert.Equal(1, db.ExecuteSQLNonQuery("INSERT INTO Kunden VALUES (3, 'Gamma', 5, 1)").GetRows)
+                                  Assert.Equal(3L, db.ExecuteScalar("SELECT COUNT(*) FROM Kunden"))
+                                  Dim da = OleDb("OleDbDataAdapter"), ds As New DataSet, cb = OleDb("OleDbCommandBuilder")
+                                  Assert.True(db.Retrieve(da, ds, cb, "SELECT * FROM Kunden ORDER BY ID"))
+                                  ds.Tables(0).Rows(0)("Name") = "Alpha neu"
+                                  ds.Tables(0).Rows.Add(4, "Delta", 1, False)
+                                  Assert.Equal(2, db.UpdateDataSet(da, ds, cb))
+                              End Sub))
+        Assert.Equal("Alpha neu", db.getvaluestring("Kunden", "Name", "ID = 1"))
+        Assert.Equal("Delta", db.getvaluestring("Kunden", "Name", "ID = 4"))
+    End Sub
+
+    <Fact>
+    Public Sub OLEDBAccess_rolls_back_and_commits_and_reads_inside_and_after_a_transaction()
+        Dim db = NewDatabase()
+        Assert.Empty(Messages(Sub()
+                                  Assert.True(db.BeginTransaction())
+                                  db.ExecuteSQLNonQuery("INSERT INTO Kunden VALUES (3, 'Gamma', 5, 1)")
+                                  Assert.Equal("Gamma", db.getvaluestring("Kunden", "Name", "ID = 3"))
+                                  Assert.True(db.RollbackTransaction())
+                                  Assert.Equal(0, db.count("Kunden", "ID", "ID = 3"))
+                                  Assert.True(db.BeginTransaction())
+                                  db.ExecuteSQLNonQuery("INSERT INTO Kunden VALUES (4, 'Delta', 5, 1)")
+                                  Assert.True(db.CommitTransaction())
+                                  Assert.Equal("Delta", db.getvaluestring("Kunden", "Name", "ID = 4"))
+                              End Sub))
+    End Sub
+
     Private Shared Function Server(ByVal sql As String, Optional ByVal type As String = "") As String
         Dim connection = "Provider=SQLOLEDB;Data Source=srv;Initial Catalog=J;"
         Return New SQL_Parser(connection, "db_dks1main_", "db_dks1archiv_", "db_dtext_", "", "", "", type).Convert_SQL_to_SQLServer(sql, connection, type)
@@ -80,6 +128,10 @@ Public Class DatabaseTests
         Assert.Equal("SELECT CHARINDEX('x',Name) FROM db_dks1main_T", Server("SELECT INSTR(Name,'x') FROM T"))
         Assert.Equal("SELECT CONVERT(datetime,CAST(d as date),104) FROM db_dks1main_T", Server("SELECT CDATE(d) FROM T"))
         Assert.Equal("SELECT CONVERT(nvarchar,a), UPPER(b), LTRIM(c) FROM db_dks1main_T WHERE f = 1 AND g = 'TRUE' AND h = 0", Server("SELECT CSTR(a), UCASE(b), TRIM(c) FROM T WHERE f = TRUE AND g = 'TRUE' AND h = FALSE"))
+        Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE ID IS NULL ", Server("SELECT * FROM Kunden WHERE ISNULL(ID)"))
+        Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE Ort IS NULL ", Server("SELECT * FROM Kunden WHERE ISNULL(Ort)"))
+        Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE  ID IS NOT NULL ", Server("SELECT * FROM Kunden WHERE NOT ISNULL(ID)"))
+        Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE  Ort IS NOT NULL ", Server("SELECT * FROM Kunden WHERE NOT ISNULL(Ort)"))
         Assert.Equal("SELECT * FROM OPENROWSET('Microsoft.Jet.OLEDB.4.0','x.mdb';'admin';'',Kunden)", Server("SELECT * FROM Kunden IN 'x.mdb'"))
     End Sub
 

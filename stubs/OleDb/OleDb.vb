@@ -205,7 +205,8 @@ Namespace System.Data.OleDb
             End Get
             Set(ByVal value As OleDbTransaction)
                 _transaction = value
-                Inner.Transaction = If(value Is Nothing, Nothing, value.Inner)
+                'A transaction that has ended (its Connection is Nothing) is not handed on: OLE DB runs without it
+                Inner.Transaction = If(value Is Nothing OrElse value.Connection Is Nothing, Nothing, value.Inner)
             End Set
         End Property
 

@@ -260,13 +260,13 @@ Public Class SQL_Parser
             ' Removing "ISNULL(" (7 characters) leaves i on the first character of the argument.
             ' The name is gone from the text, so the next search can restart at the beginning.
             SQLString = Left(SQLString, i - 1) & Mid(SQLString, i + 7)
-            lv_pos = i + 2
+            lv_pos = i - 1
             Dim lv_NOT As String = ""
             ' Mid$ raises an error when its start is below 1. So when the call begins within the
             ' first five characters, this line is skipped under On Error Resume Next and lv_NOT
             ' stays empty.
             If UCase(Mid$(SQLString, i - 5, i)).Contains("NOT") Then lv_NOT = "NOT "
-            lv_pos = i + 2
+            lv_pos = i - 1
             'Wenn ISNULL
             lv_zaehler_klammer = 1
             lv_Zchn = "@"
