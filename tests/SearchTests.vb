@@ -36,6 +36,8 @@ Public Class SearchTests
         Dim prot = i.Text("DORDARO_Prot.txt")
         Assert.Contains("Found Update: 0.9.0" & vbCrLf, prot)
         Assert.Contains("Updates found: 3", prot)
+        'The only error: the server holds no folder for the Updatemanager's category
+        Assert.Single(RegularExpressions.Regex.Matches(prot, "ERROR: The remote server returned an error: \(404\)"))
     End Sub
 
     <Fact>
@@ -72,17 +74,20 @@ Public Class SearchTests
     End Sub
 
     <Fact>
-    Public Sub An_Updatemanager_update_is_chosen_alone_and_downloaded_first()
+    Public Sub An_Updatemanager_update_is_chosen_alone_installed_and_restarted_through_DORDAROStart()
         Dim i As New Install
+        Directory.CreateDirectory(Path.Combine(i.Dir, "Update"))
+        i.Exec("ln", "-s Update UPDATE", Nothing)
         i.AddUpdate("DORDARO", "1.0.1", "Build_01.12.2026", "<p>12345</p>", "DORDARO.zip", "UPDATE/DORDARO.exe", Recorder())
         i.AddUpdate("JALNODOR", "5.2.0", "Build_01.12.2026", "<p>all</p>", "JALNODOR.zip", "JALNODOR.exe", Bytes("x"))
         i.Serve()
-        Dim log = i.Host("DORDARO.exe", Install.Args(), "wait:Updates found", "dump", "click:Installieren", "wait:Install Update", "exit")
+        Dim log = i.Host("DORDARO.exe", Install.Args(), "wait:Updates found", "dump", "click:Installieren")
+        Assert.Equal("12345@" & i.Dir & "@y@1@m_language@0@-kunde@Musterkunde@Anwender@AW", i.Await("JALNODOR_args.txt"))
         i.StopServer()
         Assert.StartsWith("ROW True|UM|Updatemanager|", log.First(Function(l) l.StartsWith("ROW ")))
         Assert.StartsWith("ROW False|JALNODOR|", log.Last(Function(l) l.StartsWith("ROW ")))
         Assert.EndsWith("back=LightGray", log.Last(Function(l) l.StartsWith("ROW ")))
-        Assert.True(File.Exists(Path.Combine(i.Dir, "Update/Download/DORDARO.zip")))
+        Assert.Equal(Recorder(), File.ReadAllBytes(Path.Combine(i.Dir, "DORDARO.exe")))
         Assert.False(File.Exists(Path.Combine(i.Dir, "Update/Download/JALNODOR.zip")))
     End Sub
 

@@ -1,7 +1,7 @@
 ' STAND-IN for the vendor's update server: serves the folder named on the command line over HTTP
-' on 127.0.0.1. A folder answers with an Apache-style listing (subfolders marked [DIR]), a file with
-' its bytes, a missing one with 404; download/check_um.php appends its query to check_um.log in the
-' served folder and answers OK.
+' on 127.0.0.1. A folder answers with an Apache-style listing (subfolders marked [DIR], their link
+' text ending in a slash), a file with its bytes, a missing one with 404; download/check_um.php
+' appends its query to check_um.log in the served folder and answers OK.
 ' Usage: UpdateServer.exe FOLDER PORT
 Imports System.IO
 Imports System.Net
@@ -40,7 +40,7 @@ Module UpdateServer
             Dim html As New StringBuilder("<html><body><h1>Index of " & urlPath & "</h1><pre>" & vbLf)
             For Each folder In Directory.GetDirectories(local)
                 Dim name = Path.GetFileName(folder)
-                html.Append("<img src=""/icons/folder.gif"" alt=""[DIR]""> <a href=""" & name & "/"">" & name & "</a>" & vbLf)
+                html.Append("<img src=""/icons/folder.gif"" alt=""[DIR]""> <a href=""" & name & "/"">" & name & "/</a>" & vbLf)
             Next
             For Each file In Directory.GetFiles(local)
                 Dim name = Path.GetFileName(file)
