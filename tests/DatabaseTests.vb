@@ -72,16 +72,16 @@ Public Class DatabaseTests
     'The texts of the message boxes that the calls show; each is closed at once, so that none stops the run
     Private Shared Function Messages(ByVal calls As Action) As List(Of String)
         Dim shown As New List(Of String)
-        Dim timer As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray
-                                       shown.Add(CStr(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
-                                       f.Close()
-                                   Next
-                               End Sub
-        timer.Start()
-        calls()
-        timer.Dispose()
+        Using timer As New Windows.Forms.Timer With {.Interval = 50}
+            AddHandler timer.Tick, Sub()
+                                       For Each f In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToArray
+                                           shown.Add(CStr(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
+                                           f.Close()
+                                       Next
+                                   End Sub
+            timer.Start()
+            calls()
+        End Using
         Return shown
     End Function
 
