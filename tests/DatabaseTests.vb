@@ -13,9 +13,14 @@ Public Class DatabaseTests
         Assert.Contains("RIBBON back=" & Color.FromArgb(0, 120, 215).ToArgb & " panel=" & Color.White.ToArgb, log)
         Assert.Contains("FORMBACK " & Color.White.ToArgb, log)
 
-        log = New Install(theme:="Manuell").Host("DORDARO.exe", Install.Args(), "dump", "exit")
-        Assert.Contains("RIBBON back=" & Color.FromArgb(191, 219, 255).ToArgb & " panel=" & Color.Black.ToArgb, log)
-        Assert.Contains("FORMBACK " & Color.FromArgb(227, 239, 255).ToArgb, log)
+        'Stored colours of 0 and unset ones take the fallback colours
+        For Each stored In {"'0'", "NULL"}
+            Dim i As New Install(theme:="Manuell")
+            i.Exec("sqlite3", "KS1ini.mdb ""UPDATE KS1ini SET JALNODOR_Theme_Backcolor = " & stored & ", JALNODOR_Theme_Backcolor_Toolbar = " & stored & ", JALNODOR_Theme_Backcolor_Control = " & stored & """", Nothing)
+            log = i.Host("DORDARO.exe", Install.Args(), "dump", "exit")
+            Assert.Contains("RIBBON back=" & Color.FromArgb(191, 219, 255).ToArgb & " panel=" & Color.Black.ToArgb, log)
+            Assert.Contains("FORMBACK " & Color.FromArgb(227, 239, 255).ToArgb, log)
+        Next
     End Sub
 
     <Fact>
@@ -36,12 +41,12 @@ Public Class DatabaseTests
         Return Activator.CreateInstance(GetType(OLEDBAccess).Assembly.GetType("System.Data.OleDb." & name))
     End Function
 
-    Private Shared Function NewDatabase() As OLEDBAccess
+    Private Shared Function NewDatabase(Optional ByVal prefix As String = "") As OLEDBAccess
         Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".mdb")
         IO.File.WriteAllBytes(file, New Byte() {})
         Dim db As New OLEDBAccess("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & file & ";")
-        db.ExecuteSQLStaple("CREATE TABLE Kunden (ID INTEGER PRIMARY KEY, Name TEXT, Umsatz REAL, Aktiv BOOLEAN);" &
-                            "INSERT INTO Kunden VALUES (1, 'Alpha', 10.5, 1);INSERT INTO Kunden VALUES (2, 'Beta', 20, 0)")
+        db.ExecuteSQLStaple("CREATE TABLE " & prefix & "Kunden (ID INTEGER PRIMARY KEY, Name TEXT, Umsatz REAL, Aktiv BOOLEAN);" &
+                            "INSERT INTO " & prefix & "Kunden VALUES (1, 'Alpha', 10.5, 1);INSERT INTO " & prefix & "Kunden VALUES (2, 'Beta', 20, 0)")
         Return db
     End Function
 
@@ -67,6 +72,12 @@ Public Class DatabaseTests
         Assert.True(db.FillDataTable("SELECT Name FROM Kunden", table, "N"))
         Assert.Equal("N", table.TableName)
         Assert.Equal(1, db.FillDataTable2("SELECT * FROM Kunden WHERE Aktiv = TRUE").GetRows)
+
+        'A server database given in the ODBC form: its connection string is converted and its tables prefixed
+        Dim file = NewDatabase("db_dks1main_").ConnectionString.Split("="c)(2).TrimEnd(";"c)
+        IO.File.Move(file, Path.ChangeExtension(file, Nothing))
+        Dim server As New OLEDBAccess("Driver={SQL Server};Server=srv;Database=" & Path.ChangeExtension(file, Nothing) & ";")
+        Assert.Empty(Messages(Sub() Assert.Equal("Beta", server.getvaluestring("Kunden", "Name", "ID = 2"))))
     End Sub
 
     'The texts of the message boxes that the calls show; each is closed at once, so that none stops the run
@@ -108,6 +119,9 @@ Public Class DatabaseTests
                                   Assert.True(db.BeginTransaction())
                                   db.ExecuteSQLNonQuery("INSERT INTO Kunden VALUES (3, 'Gamma', 5, 1)")
                                   Assert.Equal("Gamma", db.getvaluestring("Kunden", "Name", "ID = 3"))
+                                  Assert.Equal(3L, db.ExecuteScalar("SELECT COUNT(*) FROM Kunden"))
+                                  Dim found = db.FillDataTable2("SELECT Name FROM Kunden WHERE ID = @id", sqlParameters:=New Hashtable From {{"@id", 3}})
+                                  Assert.Equal("Gamma", found.GetDBObject.Rows(0)(0))
                                   Assert.True(db.RollbackTransaction())
                                   Assert.Equal(0, db.count("Kunden", "ID", "ID = 3"))
                                   Assert.True(db.BeginTransaction())
@@ -127,17 +141,27 @@ Public Class DatabaseTests
         Assert.Equal("SELECT CASE WHEN a=1 THEN 'x' ELSE 'y' END  AS b FROM db_dks1main_T", Server("SELECT IIF(a=1,'x','y') AS b FROM T"))
         Assert.Equal("SELECT CHARINDEX('x',Name) FROM db_dks1main_T", Server("SELECT INSTR(Name,'x') FROM T"))
         Assert.Equal("SELECT CONVERT(datetime,CAST(d as date),104) FROM db_dks1main_T", Server("SELECT CDATE(d) FROM T"))
-        Assert.Equal("SELECT CONVERT(nvarchar,a), UPPER(b), LTRIM(c) FROM db_dks1main_T WHERE f = 1 AND g = 'TRUE' AND h = 0", Server("SELECT CSTR(a), UCASE(b), TRIM(c) FROM T WHERE f = TRUE AND g = 'TRUE' AND h = FALSE"))
+        Assert.Equal("SELECT CONVERT(nvarchar,a), UPPER(b), LTRIM(RTRIM(c)), LTRIM(d), RTRIM(e) FROM db_dks1main_T WHERE f = 1 AND g = 'TRUE' AND h = 0", Server("SELECT CSTR(a), UCASE(b), TRIM(c), LTRIM(d), RTRIM(e) FROM T WHERE f = TRUE AND g = 'TRUE' AND h = FALSE"))
+        Assert.Equal("SELECT CHAR(65), ASCII(Name) FROM db_dks1main_T", Server("SELECT CHR(65), ASC(Name) FROM T"))
         Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE ID IS NULL ", Server("SELECT * FROM Kunden WHERE ISNULL(ID)"))
         Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE Ort IS NULL ", Server("SELECT * FROM Kunden WHERE ISNULL(Ort)"))
         Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE  ID IS NOT NULL ", Server("SELECT * FROM Kunden WHERE NOT ISNULL(ID)"))
         Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE  Ort IS NOT NULL ", Server("SELECT * FROM Kunden WHERE NOT ISNULL(Ort)"))
+        Assert.Equal("SELECT * FROM db_dks1main_Kunden WHERE Ort IS NULL  AND NOT Aktiv = 1", Server("SELECT * FROM Kunden WHERE ISNULL(Ort) AND NOT Aktiv = TRUE"))
         Assert.Equal("SELECT * FROM OPENROWSET('Microsoft.Jet.OLEDB.4.0','x.mdb';'admin';'',Kunden)", Server("SELECT * FROM Kunden IN 'x.mdb'"))
     End Sub
 
     <Fact>
     Public Sub SQL_Parser_prefixes_tables_by_statement_and_connection_type()
         Assert.Equal("UPDATE db_dks1main_T SET a = 1", Server("UPDATE T SET a = 1"))
+        Assert.Equal("UPDATE db_dks1main_T SET a = 1", Server("UPDATE db_dks1main_T SET a = 1"))
+        Assert.Equal("SELECT * FROM (SELECT a FROM db_dks1main_T) AS x", Server("SELECT * FROM (SELECT a FROM T) AS x"))
+        Assert.Equal("SELECT * FROM db_dks1main_T WHERE a = 'FROM '", Server("SELECT * FROM T WHERE a = 'FROM '"))
+        'Qualifiers that are aliases, in any case and also after a comma, get no prefix
+        Assert.Equal("SELECT kd.Name FROM db_dks1main_Kunden AS kd", Server("SELECT kd.Name FROM Kunden AS kd"))
+        Assert.Equal("SELECT Name,KD.Ort FROM db_dks1main_Kunden AS KD", Server("SELECT Name,KD.Ort FROM Kunden AS KD"))
+        Assert.Equal("SELECT k.Name,db_dks1main_Orte.Ort FROM db_dks1main_Kunden k INNER JOIN db_dks1main_Orte ON k.PLZ = db_dks1main_Orte.PLZ",
+                     Server("SELECT k.Name,Orte.Ort FROM Kunden k INNER JOIN Orte ON k.PLZ = Orte.PLZ"))
         Assert.Equal("INSERT INTO db_dks1main_T (a) VALUES (1)", Server("INSERT INTO T (a) VALUES (1)"))
         Assert.Equal("SELECT * FROM db_dks1main_A INNER JOIN db_dks1main_B ON A.x = B.x", Server("SELECT * FROM A INNER JOIN B ON A.x = B.x"))
         Assert.Equal("CREATE TABLE db_dks1main_T (ID int PRIMARY KEY )", Server("CREATE TABLE T (ID int PRIMARY KEY )"))

@@ -25,7 +25,7 @@ Public Class Install
     End Sub
 
     Public Shared Function Args(Optional ByVal mode As String = "1", Optional ByVal id As String = "12345") As String
-        Return id & "@x@y@" & mode & "@DE@0@-kunde@Musterkunde@Anwender@AW"
+        Return id & "@x@y@" & mode & "@DE@0@-kunde@Musterkunde GmbH@Anwender@AW"
     End Function
 
     Public Function Exec(ByVal file As String, ByVal arguments As String, ByVal env As Dictionary(Of String, String), Optional ByVal seconds As Integer = 60) As Integer

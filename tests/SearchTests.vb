@@ -22,6 +22,9 @@ Public Class SearchTests
         i.AddUpdate("JALNODOR_ADMINTOOL", "2.0.0", "Build_01.12.2026", "<p>99999</p><p>123456</p>", "JALNODOR_ADMINTOOL.zip", "a.exe", Bytes("x"))
         i.AddUpdate("JALNODOR_BACKUP", "1.5.0", "Build_Test_02.12.2026", "<p>12345(AW)</p>", "JALNODOR_BACKUP.zip", "b.exe", Bytes("x"))
         i.AddUpdate("JALNODOR_ONLINEHILFE", "1.1", "Build_04.12.2026", "<p>12345(AW,prod)</p>", "JALNODOR_HELP.zip", "KS1HELP.CHM", Bytes("x"))
+        'Infos with only some of their elements, and infos that are no XML, still list the update
+        File.WriteAllText(Path.Combine(i.Dir, "server/download/JALNODOR_BACKUP/1.5.0/Build_Test_02.12.2026/Status.txt"), "<Typ>Sicherung</Typ>")
+        File.WriteAllText(Path.Combine(i.Dir, "server/download/JALNODOR_ONLINEHILFE/1.1/Build_04.12.2026/Status.txt"), "<Typ>Hilfe & Handbuch</Typ>")
         i.Serve()
         Dim log = i.Host("DORDARO.exe", Install.Args(), "wait:Updates found", "dump", "exit")
         i.StopServer()
@@ -30,8 +33,8 @@ Public Class SearchTests
         Assert.Equal(3, rows.Length)
         Assert.StartsWith("ROW True|JALNODOR|JALNODOR|1.0.0 (15.11.2026)|5.2.0 (01.12.2026)|Update 5.2.0\nNeu in 5.2.0|http://127.0.0.1:", rows(0))
         Assert.EndsWith("/download/JALNODOR/5.2.0/Build_01.12.2026/JALNODOR.zip|http://info.example/JALNODOR back=0", rows(0))
-        Assert.StartsWith("ROW True|BACKUP|Backup|nicht vorhanden|1.5.0 (02.12.2026)|", rows(1))
-        Assert.StartsWith("ROW True|HELP|Hilfe|nicht vorhanden|1.1 (04.12.2026)|", rows(2))
+        Assert.StartsWith("ROW True|BACKUP|Backup|nicht vorhanden|1.5.0 (02.12.2026)|Sicherung\n|http", rows(1))
+        Assert.StartsWith("ROW True|HELP|Hilfe|nicht vorhanden|1.1 (04.12.2026)|\n|http", rows(2))
         Assert.Contains("ITEM Installieren enabled=True", log)
         Dim prot = i.Text("DORDARO_Prot.txt")
         Assert.Contains("Found Update: 0.9.0" & vbCrLf, prot)
@@ -58,6 +61,9 @@ Public Class SearchTests
         Dim i As New Install
         File.WriteAllText(Path.Combine(i.Dir, "JALNODOR.dat"), "alt")
         i.AddUpdate("JALNODOR", "5.2.0", "Build_01.12.2026", "<p>12345</p>", "JALNODOR.zip", "JALNODOR.exe", Recorder())
+        'An update whose download fails is not installed
+        i.AddUpdate("JALNODOR_ADMINTOOL", "2.0.0", "Build_01.12.2026", "<p>all</p>", "JALNODOR_ADMINTOOL.zip", "a.exe", Bytes("x"))
+        File.Delete(Path.Combine(i.Dir, "server/download/JALNODOR_ADMINTOOL/2.0.0/Build_01.12.2026/JALNODOR_ADMINTOOL.zip"))
         i.Serve()
         i.Host("DORDARO.exe", Install.Args(), "wait:Updates found", "click:Installieren", "wait:Install OK")
         i.StopServer()
@@ -69,8 +75,11 @@ Public Class SearchTests
         End Using
         Assert.True(File.Exists(Path.Combine(i.Dir, "Update/Download/JALNODOR.zip")))
         Dim report = File.ReadAllText(Path.Combine(i.Dir, "server/check_um.log"))
-        Assert.StartsWith("id=12345&name=Musterkunde&version_id=JALNODOR&version_old=1.0.0%20/%2001.01.1900&version_new=5.2.0%20/%2001.12.2026&computer=", report)
+        Assert.StartsWith("id=12345&name=Musterkunde%20GmbH&version_id=JALNODOR&version_old=1.0.0%20/%2001.01.1900&version_new=5.2.0%20/%2001.12.2026&computer=", report)
         Assert.Contains("&user=Anwender&updatemanager_version=", report)
+        Dim prot = i.Text("DORDARO_Prot.txt")
+        Assert.Contains("ERROR Download: The remote server returned an error: (404)", prot)
+        Assert.Single(RegularExpressions.Regex.Matches(prot, "Install Update"))
     End Sub
 
     <Fact>
@@ -82,7 +91,7 @@ Public Class SearchTests
         i.AddUpdate("JALNODOR", "5.2.0", "Build_01.12.2026", "<p>all</p>", "JALNODOR.zip", "JALNODOR.exe", Bytes("x"))
         i.Serve()
         Dim log = i.Host("DORDARO.exe", Install.Args(), "wait:Updates found", "dump", "click:Installieren")
-        Assert.Equal("12345@" & i.Dir & "@y@1@m_language@0@-kunde@Musterkunde@Anwender@AW", i.Await("JALNODOR_args.txt"))
+        Assert.Equal("12345@" & i.Dir & "@y@1@DE@0@-kunde@Musterkunde GmbH@Anwender@AW", i.Await("JALNODOR_args.txt"))
         i.StopServer()
         Assert.StartsWith("ROW True|UM|Updatemanager|", log.First(Function(l) l.StartsWith("ROW ")))
         Assert.StartsWith("ROW False|JALNODOR|", log.Last(Function(l) l.StartsWith("ROW ")))

@@ -7,8 +7,19 @@ Public Class StartTests
         Directory.CreateDirectory(Path.Combine(i.Dir, "UPDATE"))
         File.Copy(Path.Combine(Install.Build, "stubs/JALNODOR.exe"), Path.Combine(i.Dir, "UPDATE/DORDARO.exe"))
         i.Exec("mono", "DORDAROStart.exe 12345@x@y@1 @DE", Nothing)
-        Assert.Equal("12345@x@y@1@DE", i.Await("JALNODOR_args.txt"))
+        Assert.Equal("12345@x@y@1 @DE", i.Await("JALNODOR_args.txt"))
         Assert.Equal(File.ReadAllBytes(Path.Combine(i.Dir, "UPDATE/DORDARO.exe")), File.ReadAllBytes(Path.Combine(i.Dir, "DORDARO.exe")))
+
+        'The copy is tried again while it fails: here the new DORDARO comes a second after the start
+        Dim late As New Install
+        Directory.CreateDirectory(Path.Combine(late.Dir, "UPDATE"))
+        File.Copy(Path.Combine(Install.Build, "stubs/JALNODOR.exe"), Path.Combine(late.Dir, "new.exe"))
+        Dim comes = Threading.Tasks.Task.Run(Sub()
+                                                 Threading.Thread.Sleep(1500)
+                                                 File.Move(Path.Combine(late.Dir, "new.exe"), Path.Combine(late.Dir, "UPDATE/DORDARO.exe"))
+                                             End Sub)
+        Assert.Empty(late.Host("DORDAROStart.exe", "12345@x").Where(Function(l) l.StartsWith("MSG ")))
+        Assert.Equal("12345@x", late.Await("JALNODOR_args.txt"))
     End Sub
 
     <Fact>
@@ -26,7 +37,7 @@ Public Class StartTests
         Assert.Contains("ITEM Suchen enabled=True", log)
         Assert.Contains("ITEM Abbrechen enabled=False", log)
         Assert.Contains("ITEM Installieren enabled=False", log)
-        Assert.Contains("ITEM Kunde=12345 Musterkunde (Anwender)", log)
+        Assert.Contains("ITEM Kunde=12345 Musterkunde GmbH (Anwender)", log)
         Assert.Contains("ITEM Pfad=" & i.Dir & "\", log)
         Assert.Contains("COLUMN new_build=Neue Version visible=True", log)
         Assert.Contains("COLUMN url=URL visible=False", log)

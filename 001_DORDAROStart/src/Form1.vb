@@ -18,8 +18,9 @@ Public Class Form1
         Try
             Dim startparams                 As String = ""
             For Each commandLineArg As String In My.Application.CommandLineArgs
-                ' Arguments are joined with no separator, so "a" "b" becomes "ab", and the manager
-                ' receives one run-together string.
+                ' Arguments are joined with a space, so a field that the caller's command line split
+                ' at its spaces ("Musterkunde GmbH") reaches the manager whole.
+                If startparams <> "" Then startparams = startparams & " "
                 startparams = startparams & commandLineArg
             Next
             If startparams = "" Then
@@ -42,9 +43,10 @@ Public Class Form1
                     Exit While
                 End If
 
-                ' There is no delay between attempts; this keeps the window painting while the
-                ' copy keeps failing, for example while the target file is still locked.
+                ' A short pause between attempts gives the ending manager about ten seconds to
+                ' release its file; DoEvents keeps the window painting meanwhile.
                 Application.DoEvents()
+                Threading.Thread.Sleep(10)
 
                 Try
                     FileCopy(Application.StartupPath & "\UPDATE\" & lStr1, _

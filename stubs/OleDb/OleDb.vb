@@ -225,6 +225,13 @@ Namespace System.Data.OleDb
             End Get
         End Property
 
+        'OLE DB's parameters, with AddWithValue
+        Public Shadows ReadOnly Property Parameters As SqliteParameterCollection
+            Get
+                Return Inner.Parameters
+            End Get
+        End Property
+
         Public Overrides Sub Cancel()
             Inner.Cancel()
         End Sub

@@ -36,6 +36,7 @@ Public Class DORDARO
             'Updatemanager wird durch JALNODOR chewebste.exe gestartet, daher befinden sich die Commandline Arguments in der Application
             Dim m_param As String = ""
             For Each arg As String In My.Application.CommandLineArgs
+                If m_param <> "" Then m_param &= " "
                 m_param &= arg
             Next
 
@@ -275,6 +276,7 @@ Public Class DORDARO
                         While m_download_ready = False
                             Application.DoEvents()
                         End While
+                        If m_download_error Then Exit For
 
 
                         'Update installieren
@@ -303,13 +305,13 @@ Public Class DORDARO
                             Dim um_version As String = Application.ProductVersion
                             fct_downloadfile(m_URLServer & "/download/check_um.php?" _
                             & "id=" & m_clientid _
-                            & "&name=" & m_clientname _
+                            & "&name=" & Uri.EscapeDataString(m_clientname) _
                             & "&version_id=" & m_type _
                             & "&version_old=" & zipupdate.version & " / " & zipupdate.filedate _
                             & "&version_new=" & current.version & " / " & current.filedate _
                             & "&computer=" & fct_get_windows_Computername() _
-                            & "&computeruser=" & fct_get_windows_User() _
-                            & "&user=" & m_user _
+                            & "&computeruser=" & Uri.EscapeDataString(fct_get_windows_User()) _
+                            & "&user=" & Uri.EscapeDataString(m_user) _
                             & "&updatemanager_version=" & um_version & " / " & m_version_date)
 
                             'Updatemanager neustarten, wenn er neu installiert wurde
@@ -341,7 +343,9 @@ Public Class DORDARO
 
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
+            fct_write_to_file(m_protfile, vbCrLf & "ERROR " & ex.Message, True)
+            m_close_ok = True
         End Try
 
     End Sub
@@ -745,37 +749,37 @@ Public Class DORDARO
 
                     'Typ
                     node = doc.SelectSingleNode("//state/Typ")
-                    If node.InnerText <> "" Then
+                    If node IsNot Nothing AndAlso node.InnerText <> "" Then
                         ret.type = node.InnerText.Replace(vbLf, vbNewLine)
                     End If
 
                     'Klassifikation
                     node = doc.SelectSingleNode("//state/Klassifikation")
-                    If node.InnerText <> "" Then
+                    If node IsNot Nothing AndAlso node.InnerText <> "" Then
                         ret.classification = node.InnerText.Replace(vbLf, vbNewLine)
                     End If
 
                     'Titel
                     node = doc.SelectSingleNode("//state/Titel")
-                    If node.InnerText <> "" Then
+                    If node IsNot Nothing AndAlso node.InnerText <> "" Then
                         ret.title = node.InnerText.Replace(vbLf, vbNewLine)
                     End If
 
                     'Kurzbeschreibung
                     node = doc.SelectSingleNode("//state/Kurzbeschreibung")
-                    If node.InnerText <> "" Then
+                    If node IsNot Nothing AndAlso node.InnerText <> "" Then
                         ret.description_long = node.InnerText.Replace(vbLf, vbNewLine)
                     End If
 
                     'Beschreibung
                     node = doc.SelectSingleNode("//state/Beschreibung")
-                    If node.InnerText <> "" Then
+                    If node IsNot Nothing AndAlso node.InnerText <> "" Then
                         ret.description = node.InnerText.Replace(vbLf, vbNewLine)
                     End If
 
                     'Link
                     node = doc.SelectSingleNode("//state/Link")
-                    If node.InnerText <> "" Then
+                    If node IsNot Nothing AndAlso node.InnerText <> "" Then
                         ret.URL = CStr(node.InnerText)
                     End If
 
@@ -787,7 +791,7 @@ Public Class DORDARO
             Return ret
 
         Catch ex As Exception
-
+            Return New m_updateinfo
         End Try
 
     End Function

@@ -175,18 +175,18 @@ Public Class JALNODOR_Colorization
             Case "MANUELL"
                 lv_RibbonTheme = RibbonTheme.custom
                 'aus theme_backcolor
-                lv_backgroundColor = Color.FromArgb(lv_ADOConnection.getvaluestring("ks1ini", "JALNODOR_Theme_Backcolor", "", "", True))
-                ' An ARGB of 0 counts as unset and takes the fallback before the swap, so the
+                lv_backgroundColor = Color.FromArgb(Val(lv_ADOConnection.getvaluestring("ks1ini", "JALNODOR_Theme_Backcolor", "", "", True)))
+                ' An ARGB of 0, or no stored value, counts as unset and takes the fallback before the swap, so the
                 ' fallback is also written in B,G,R order. Any alpha in the stored value is
                 ' dropped by the swap.
                 If lv_backgroundColor.ToArgb = 0 Then lv_backgroundColor = Color.FromArgb(&HFFFFEFE3)
                 lv_backgroundColor = Color.FromArgb(255, lv_backgroundColor.B, lv_backgroundColor.G, lv_backgroundColor.R)
                 'aus theme_backcolor_toolbar
-                lv_headerColor = Color.FromArgb(lv_ADOConnection.getvaluestring("ks1ini", "JALNODOR_Theme_Backcolor_Toolbar", "", "", True))
+                lv_headerColor = Color.FromArgb(Val(lv_ADOConnection.getvaluestring("ks1ini", "JALNODOR_Theme_Backcolor_Toolbar", "", "", True)))
                 If lv_headerColor.ToArgb = 0 Then lv_headerColor = Color.FromArgb(&HFFFFDBBF)
                 lv_headerColor = Color.FromArgb(255, lv_headerColor.B, lv_headerColor.G, lv_headerColor.R)
                 'aus theme_backcolor_control
-                lv_backgroundControlColor = Color.FromArgb(lv_ADOConnection.getvaluestring("ks1ini", "JALNODOR_Theme_Backcolor_Control", "", "", True))
+                lv_backgroundControlColor = Color.FromArgb(Val(lv_ADOConnection.getvaluestring("ks1ini", "JALNODOR_Theme_Backcolor_Control", "", "", True)))
                 If lv_backgroundControlColor.ToArgb = 0 Then lv_backgroundControlColor = Color.FromArgb(&HFFFFFFFF)
                 lv_backgroundControlColor = Color.FromArgb(255, lv_backgroundControlColor.B, lv_backgroundControlColor.G, lv_backgroundControlColor.R)
             Case Else

@@ -116,9 +116,9 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
                         t_vers = ""
                         For Each substring As String In substrings
                             If t_vers = "" Then
-                                t_vers = CLng(substring).ToString
+                                t_vers = CLng(Val(substring)).ToString
                             Else
-                                t_vers += "." + CLng(substring).ToString
+                                t_vers += "." + CLng(Val(substring)).ToString
                             End If
                         Next
 
@@ -289,8 +289,9 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
     End Sub
 
     Private Sub wc_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles WC_Async.DownloadFileCompleted
+        m_download_error = e.Error IsNot Nothing
         m_download_ready = True
-        fct_write_to_file(m_protfile, vbCrLf + "Download complete", True)
+        fct_write_to_file(m_protfile, vbCrLf + If(m_download_error, "ERROR Download: " + e.Error.Message, "Download complete"), True)
 
     End Sub
 
@@ -350,7 +351,7 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
             Cursor.Current = Cursors.WaitCursor
 
             Try
-                t_login = m_clientid + "@" + Application.StartupPath + "@" + m_datapath + "@1" + "@" + "m_language" + "@0" + "@" + m_startparam + "@" + m_clientname.Replace("@", "_") + "@" + m_user.Replace("@", "_") + "@" + m_user_short.Replace("@", "_")
+                t_login = m_clientid + "@" + Application.StartupPath + "@" + m_datapath + "@1" + "@" + m_language + "@0" + "@" + m_startparam + "@" + m_clientname.Replace("@", "_") + "@" + m_user.Replace("@", "_") + "@" + m_user_short.Replace("@", "_")
             Catch ex As Exception
 
             End Try
@@ -478,7 +479,7 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
 
         End Try
 
-        t_write_text = get_actual_date_string() + " " + Format(Now, "hh:mm:ss") + " " + Microsoft.VisualBasic.Left(m_user + " (DORDARO " + m_version_date + ")", 50) + ": " + t_text + vbCrLf
+        t_write_text = get_actual_date_string() + " " + Format(Now, "HH:mm:ss") + " " + Microsoft.VisualBasic.Left(m_user + " (DORDARO " + m_version_date + ")", 50) + ": " + t_text + vbCrLf
 
         System.IO.File.AppendAllText(t_filename, t_write_text)
 

@@ -52,12 +52,12 @@ Public Class SQL_Parser
                 SQLString = Replace_Text(SQLString, "CLNG(", "CONVERT(int,")
                 SQLString = Replace_Text(SQLString, "CDBL(", "CONVERT(float,")
                 SQLString = Replace_Text(SQLString, "CBOOL(", "CONVERT(bit,")
-                SQLString = Replace_Text(SQLString, "CHR(", "CHAR(,")
-                SQLString = Replace_Text(SQLString, "ASC(", "ASCII(,")
+                SQLString = Replace_Text(SQLString, "CHR(", "CHAR(")
+                SQLString = Replace_Text(SQLString, "ASC(", "ASCII(")
                 SQLString = Replace_Text(SQLString, "DELETE *", "DELETE")
                 SQLString = Replace_Text(SQLString, "UCASE(", "UPPER(")
                 SQLString = Replace_Text(SQLString, "LCASE(", "LOWER(")
-                SQLString = Replace_Text(SQLString, "TRIM(", "LTRIM(")
+                SQLString = replace_TRIM(SQLString)
                 SQLString = Replace_Text(SQLString, "RLTRIM(", "RTRIM(")
                 SQLString = Replace_Text(SQLString, Chr(34), "'")
                 SQLString = Replace_Text(SQLString, "[!", "[^")
@@ -262,10 +262,10 @@ Public Class SQL_Parser
             SQLString = Left(SQLString, i - 1) & Mid(SQLString, i + 7)
             lv_pos = i - 1
             Dim lv_NOT As String = ""
-            ' Mid$ raises an error when its start is below 1. So when the call begins within the
-            ' first five characters, this line is skipped under On Error Resume Next and lv_NOT
-            ' stays empty.
-            If UCase(Mid$(SQLString, i - 5, i)).Contains("NOT") Then lv_NOT = "NOT "
+            ' Only the five characters before the call are looked at. Mid$ raises an error when its
+            ' start is below 1. So when the call begins within the first five characters, this line
+            ' is skipped under On Error Resume Next and lv_NOT stays empty.
+            If UCase(Mid$(SQLString, i - 5, 5)).Contains("NOT") Then lv_NOT = "NOT "
             lv_pos = i - 1
             'Wenn ISNULL
             lv_zaehler_klammer = 1
@@ -289,6 +289,38 @@ Public Class SQL_Parser
             i = InStr(UCase(SQLString), "ISNULL(")
         Loop
         replace_ISNULL = SQLString
+    End Function
+
+    Public Function replace_TRIM(ByVal SQLString As String) As String
+        Dim i As Integer
+        Dim lv_pos As Integer
+        Dim lv_Zchn As String
+        Dim lv_zaehler_klammer As Integer
+        On Error Resume Next
+        i = InStr(UCase(SQLString), "TRIM(")
+        Do While i > 0
+            ' LTRIM( and RTRIM( stay. T-SQL trims one side per call, so a bare TRIM trims both:
+            ' "TRIM(x)" becomes "LTRIM(RTRIM(x))".
+            If i = 1 OrElse Not UCase(Mid(SQLString, i - 1, 1)) Like "[0-9A-Z_]" Then
+                lv_pos = i + 4
+                lv_zaehler_klammer = 1
+                lv_Zchn = "@"
+                Do While lv_zaehler_klammer <> 0 And lv_Zchn <> ""
+                    lv_pos = lv_pos + 1
+                    lv_Zchn = Mid(SQLString, lv_pos, 1)
+                    If lv_Zchn = "(" Then
+                        lv_zaehler_klammer = lv_zaehler_klammer + 1
+                    End If
+                    If lv_Zchn = ")" Then
+                        lv_zaehler_klammer = lv_zaehler_klammer - 1
+                    End If
+                Loop
+                SQLString = Left(SQLString, i - 1) & "LTRIM(RTRIM(" & Mid(SQLString, i + 5, lv_pos - i - 5) & "))" & Mid(SQLString, lv_pos + 1)
+            End If
+            i = InStr(i + 5, UCase(SQLString), "TRIM(")
+        Loop
+
+        replace_TRIM = SQLString
     End Function
 
     Public Function replace_ISNUMERIC(ByVal SQLString As String) As String
@@ -453,6 +485,7 @@ Public Class SQL_Parser
             ' (SELECT" lands on SELECT.
             Do Until UCase(Mid(SQLString, j, 1)) Like "[A-Z]"
                 j = j + 1
+                If j > Len(SQLString) Then lv_ignore = True : Exit Do
             Loop
 
             If lv_ignore = False Then
@@ -469,10 +502,9 @@ Public Class SQL_Parser
 
             End If
 
-            ' The next search skips the keyword and the inserted prefix so the same FROM is not
-            ' prefixed twice. Example: with a five-character prefix and i = 1, the next search
-            ' starts at 11.
-            i = InStr(i + Len(lv_missingPrefix) + 5, UCase(SQLString), "FROM ")
+            ' The next search starts at the name (or subquery) after the keyword, so the same FROM
+            ' is not prefixed twice and a subquery's own FROM is still found.
+            i = InStr(j, UCase(SQLString), "FROM ")
         Loop
         lv_ignore = False
         '
@@ -484,6 +516,7 @@ Public Class SQL_Parser
             j = i + 6
             Do Until UCase(Mid(SQLString, j, 1)) Like "[A-Z]"
                 j = j + 1
+                If j > Len(SQLString) Then lv_ignore = True : Exit Do
             Loop
             lv_temp = j
             ' Any single or double quote anywhere before the name marks it as ignored. The same
@@ -499,7 +532,7 @@ Public Class SQL_Parser
             If lv_ignore = False Then
 
 
-                If Mid$(SQLString, j + 1, Len(gv_Prefix_dks1main)) <> gv_Prefix_dks1main And Mid$(SQLString, j + 1, Len(gv_Prefix_dks1archiv)) <> gv_Prefix_dks1archiv And Left(Mid(SQLString, j), 10) <> "OPENROWSET" Then
+                If Mid$(SQLString, j, Len(gv_Prefix_dks1main)) <> gv_Prefix_dks1main And Mid$(SQLString, j, Len(gv_Prefix_dks1archiv)) <> gv_Prefix_dks1archiv And Left(Mid(SQLString, j), 10) <> "OPENROWSET" Then
 
                     Err.Clear()
                     SQLString = Left$(SQLString, j - 1) & lv_missingPrefix & Mid(SQLString, j)
@@ -518,6 +551,7 @@ Public Class SQL_Parser
             j = i + 4
             Do Until UCase(Mid(SQLString, j, 1)) Like "[A-Z]"
                 j = j + 1
+                If j > Len(SQLString) Then lv_ignore = True : Exit Do
             Loop
             If lv_ignore = False Then
                 If Mid$(SQLString, j, Len(gv_Prefix_dks1main)) <> gv_Prefix_dks1main And Mid$(SQLString, j, Len(gv_Prefix_dks1archiv)) <> gv_Prefix_dks1archiv And Left(Mid(SQLString, j), 10) <> "OPENROWSET" Then
@@ -537,6 +571,7 @@ Public Class SQL_Parser
             j = i + 4
             Do Until UCase(Mid(SQLString, j, 1)) Like "[A-Z]"
                 j = j + 1
+                If j > Len(SQLString) Then lv_ignore = True : Exit Do
             Loop
             lv_temp = j
             Do Until UCase(Mid(SQLString, lv_temp, 1)) Like "['""]"
@@ -548,7 +583,7 @@ Public Class SQL_Parser
             End If
 
             If lv_ignore = False Then
-                If Mid$(SQLString, j + 1, Len(gv_Prefix_dks1main)) <> gv_Prefix_dks1main And Mid$(SQLString, j + 1, Len(gv_Prefix_dks1archiv)) <> gv_Prefix_dks1archiv And Left(Mid(SQLString, j), 10) <> "OPENROWSET" Then
+                If Mid$(SQLString, j, Len(gv_Prefix_dks1main)) <> gv_Prefix_dks1main And Mid$(SQLString, j, Len(gv_Prefix_dks1archiv)) <> gv_Prefix_dks1archiv And Left(Mid(SQLString, j), 10) <> "OPENROWSET" Then
                     Err.Clear()
                     SQLString = Left$(SQLString, j - 1) & lv_missingPrefix & Mid(SQLString, j)
                 End If
@@ -633,12 +668,12 @@ Public Class SQL_Parser
             If Count_chars(Mid$(SQLString, j), "'") Mod 2 <> 0 Then lv_ignore = True
 
 
-            If Mid(SQLString, j, 1) = " " Or Mid(SQLString, j, 1) = "=" Or LCase(Mid(SQLString, j - 5, 6)) = "," Then
+            If Mid(SQLString, j, 1) = " " Or Mid(SQLString, j, 1) = "=" Or Mid(SQLString, j, 1) = "," Then
 
                 lv_Missingname = Mid$(SQLString, j + 1, i - j - 1)
                 ' A qualifier that also appears after AS or as a standalone word is taken to be an
                 ' alias.
-                If InStr(UCase(SQLString), "AS " & lv_Missingname) > 0 Or InStr(UCase(SQLString), " " & lv_Missingname & " ") > 0 Then
+                If InStr(UCase(SQLString), "AS " & UCase(lv_Missingname)) > 0 Or InStr(UCase(SQLString), " " & UCase(lv_Missingname) & " ") > 0 Then
                     lv_ignore = True
                 End If
             End If
@@ -652,10 +687,11 @@ Public Class SQL_Parser
                         ' Here j is the delimiter rather than the first letter, so the prefix goes
                         ' after it, unlike in the keyword sections.
                         SQLString = Left$(SQLString, j) & lv_missingPrefix & Mid$(SQLString, j + 1)
+                        i = i + Len(lv_missingPrefix)
                     End If
                 End If
             End If
-            i = InStr(i + Len(lv_missingPrefix) + 2, UCase(SQLString), ".")
+            i = InStr(i + 2, UCase(SQLString), ".")
         Loop
         lv_ignore = False
         '
@@ -667,6 +703,7 @@ Public Class SQL_Parser
             j = i + 11
             Do Until UCase(Mid(SQLString, j, 1)) Like "[A-Z]"
                 j = j + 1
+                If j > Len(SQLString) Then lv_ignore = True : Exit Do
             Loop
             lv_temp = j
             Do Until UCase(Mid(SQLString, lv_temp, 1)) Like "['""]"
@@ -694,6 +731,7 @@ Public Class SQL_Parser
             j = i + 13
             Do Until UCase(Mid(SQLString, j, 1)) Like "[A-Z]"
                 j = j + 1
+                If j > Len(SQLString) Then lv_ignore = True : Exit Do
             Loop
             lv_temp = j
             Do Until UCase(Mid(SQLString, lv_temp, 1)) Like "['""]"
@@ -721,6 +759,7 @@ Public Class SQL_Parser
             j = i + 12
             Do Until UCase(Mid(SQLString, j, 1)) Like "[A-Z]"
                 j = j + 1
+                If j > Len(SQLString) Then lv_ignore = True : Exit Do
             Loop
             lv_temp = j
             Do Until UCase(Mid(SQLString, lv_temp, 1)) Like "['""]"
@@ -748,6 +787,7 @@ Public Class SQL_Parser
             j = i + 11
             Do Until UCase(Mid(SQLString, j, 1)) Like "[A-Z]"
                 j = j + 1
+                If j > Len(SQLString) Then lv_ignore = True : Exit Do
             Loop
             lv_temp = j
             Do Until UCase(Mid(SQLString, lv_temp, 1)) Like "['""]"

@@ -17,7 +17,7 @@ Public Class OLEDBAccess
 
     Public Sub New(ByVal strConnectionString As String)
         Me.InitializeClassObjects()
-        m_ConnectionString = strConnectionString
+        ConnectionString = strConnectionString
     End Sub
     ' helper
     Private Sub InitializeClassObjects()
@@ -277,6 +277,12 @@ Public Class OLEDBAccess
             Using sqlCommand As New OleDbCommand(SQLCommandString, m_DBConnection)
                 ' *** Command Type festlegen
                 sqlCommand.CommandType = SQLCommandType
+                If m_Transaction_Open Then sqlCommand.Transaction = m_DBTransaction
+                If sqlParameters IsNot Nothing Then
+                    For Each key In sqlParameters.Keys
+                        sqlCommand.Parameters.AddWithValue(key, sqlParameters(key))
+                    Next
+                End If
                 Using objDT As New DataTable
                     Using objDA As New OleDbDataAdapter(sqlCommand)
                         ' *** Füllen des DataAdapters und Kontrolle des Returns
@@ -985,10 +991,14 @@ Public Class OLEDBAccess
             strSQL = objSQLParser.Convert_SQL_to_SQLServer(strSQL, m_ConnectionString, m_ConnectionType)
 
             Using SqlCommand As New OleDbCommand(strSQL, m_DBConnection)
-                OpenDBConnection()
+                If m_Transaction_Open Then
+                    SqlCommand.Transaction = m_DBTransaction
+                Else
+                    OpenDBConnection()
+                End If
                 objRneturn = SqlCommand.ExecuteScalar()
 
-                CloseDBConnection()
+                If m_Transaction_Open = False Then CloseDBConnection()
             End Using
         Catch ex As Exception
             Debug.WriteLine(ex.Message)
