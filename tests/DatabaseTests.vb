@@ -67,6 +67,7 @@ Public Class DatabaseTests
         Dim rows As Integer
         Assert.True(db.FillDataSet("SELECT * FROM Kunden", rows, ds, "K"))
         Assert.Equal(2, rows)
+        Assert.False(db.FillDataSet("SELECT * FROM Fehlt", rows, ds, "F"))
         Assert.Equal(2, db.FillDataSet("SELECT * FROM Kunden").Tables("KS1TempTable").Rows.Count)
         Dim table As New DataTable
         Assert.True(db.FillDataTable("SELECT Name FROM Kunden", table, "N"))

@@ -253,6 +253,7 @@ Public Class OLEDBAccess
 
         Try
             Using objDA As New OleDbDataAdapter(strSQLString, m_DBConnection)
+                If m_Transaction_Open Then objDA.SelectCommand.Transaction = m_DBTransaction
                 objDA.Fill(objTable)
             End Using
             ' *** Tabellennamen aus das übergebene Tabellenobjekt retten
@@ -867,9 +868,11 @@ Public Class OLEDBAccess
         ' geändert für ADO.NET 20090515
         Try
             Using objDA As New OleDbDataAdapter(strSQLString, m_DBConnection)
+                If m_Transaction_Open Then objDA.SelectCommand.Transaction = m_DBTransaction
                 intRowCount = objDA.Fill(objDataSet, strTableName)
             End Using
         Catch ex As Exception
+            Return False
         End Try
         Return True
     End Function
@@ -883,6 +886,7 @@ Public Class OLEDBAccess
                 objDataSet = objDS
             End If
             Using objDA As New OleDbDataAdapter(SQLCommandString, m_DBConnection)
+                If m_Transaction_Open Then objDA.SelectCommand.Transaction = m_DBTransaction
                 ' *** Füllen des DataAdapters und Kontrolle des Returns
                 intRows = objDA.Fill(objDataSet, strTableName)
                 Return objDataSet
