@@ -176,9 +176,9 @@ Public Class JALNODOR_Colorization
                 lv_RibbonTheme = RibbonTheme.custom
                 'aus theme_backcolor
                 lv_backgroundColor = Color.FromArgb(Val(lv_ADOConnection.getvaluestring("ks1ini", "JALNODOR_Theme_Backcolor", "", "", True)))
-                ' An ARGB of 0, or no stored value, counts as unset and takes the fallback before the swap, so the
-                ' fallback is also written in B,G,R order. Any alpha in the stored value is
-                ' dropped by the swap.
+                ' An ARGB of 0, or no stored value, counts as unset and takes the fallback before
+                ' the swap, so the fallback is also written in B,G,R order. Any alpha in the stored
+                ' value is dropped by the swap.
                 If lv_backgroundColor.ToArgb = 0 Then lv_backgroundColor = Color.FromArgb(&HFFFFEFE3)
                 lv_backgroundColor = Color.FromArgb(255, lv_backgroundColor.B, lv_backgroundColor.G, lv_backgroundColor.R)
                 'aus theme_backcolor_toolbar

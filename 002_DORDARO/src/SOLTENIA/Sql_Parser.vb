@@ -58,7 +58,6 @@ Public Class SQL_Parser
                 SQLString = Replace_Text(SQLString, "UCASE(", "UPPER(")
                 SQLString = Replace_Text(SQLString, "LCASE(", "LOWER(")
                 SQLString = replace_TRIM(SQLString)
-                SQLString = Replace_Text(SQLString, "RLTRIM(", "RTRIM(")
                 SQLString = Replace_Text(SQLString, Chr(34), "'")
                 SQLString = Replace_Text(SQLString, "[!", "[^")
                 SQLString = Replace_Text(SQLString, "#", "'")
