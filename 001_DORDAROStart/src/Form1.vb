@@ -30,7 +30,7 @@ Public Class Form1
             End If
             m_startparam = startparams
 
-            Dim lStr1       = "DORDARO.exe"
+            Dim exeName     = "DORDARO.exe"
             Dim isUpdate    = False
             Dim copyCount   As Integer = 0
             While isUpdate = False
@@ -39,7 +39,7 @@ Public Class Form1
                 ' After 1000 failed copies the source and target paths are shown, and whatever
                 ' executable is already in place is still started.
                 If copyCount > 1000 Then
-                    MsgBox(Application.StartupPath & "\UPDATE\" & lStr1 & vbNewLine & vbNewLine & Application.StartupPath & "\" & lStr1)
+                    MsgBox(Application.StartupPath & "\UPDATE\" & exeName & vbNewLine & vbNewLine & Application.StartupPath & "\" & exeName)
                     Exit While
                 End If
 
@@ -49,8 +49,8 @@ Public Class Form1
                 Threading.Thread.Sleep(10)
 
                 Try
-                    FileCopy(Application.StartupPath & "\UPDATE\" & lStr1, _
-                             Application.StartupPath & "\" & lStr1)
+                    FileCopy(Application.StartupPath & "\UPDATE\" & exeName, _
+                             Application.StartupPath & "\" & exeName)
                     isUpdate = True
 
                 Catch ex As Exception
@@ -67,21 +67,13 @@ Public Class Form1
     Public Sub fct_start_DORDARO()
         ' If the executable is missing nothing is started; the caller still ends the process.
         If IO.File.Exists(Application.StartupPath + "\DORDARO.exe") Then
-            Dim tmpFile As String = ""
-            Dim tmpProj As String = ""
             Cursor.Current = Cursors.WaitCursor
-
-            Try
-                tmpFile = m_startparam
-            Catch
-
-            End Try
 
             ' Use ProcessStartInfo class
             Dim startInfo          As New ProcessStartInfo()
 
             startInfo.FileName      = Application.StartupPath + "\DORDARO.exe"
-            startInfo.Arguments     = tmpFile
+            startInfo.Arguments     = m_startparam
 
             ' Start the process.
 
