@@ -58,7 +58,7 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
 
     Private WithEvents WC_Async As New WebClient
     Public m_stopwatch As New Stopwatch()
-    Private m_bytesreieved As Integer = 0
+    Private m_bytesreceived As Integer = 0
 
     Public m_download_ready As Boolean = True
     Public m_download_error As Boolean = False
@@ -252,7 +252,7 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
 
             m_download_ready = False
             m_download_error = False
-            m_bytesreieved = 0
+            m_bytesreceived = 0
             ' Security-Bug in VB.NET fixen
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or
             SecurityProtocolType.Tls11 Or
@@ -285,10 +285,10 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
 
         DORDARO.Label1.Refresh()
         DORDARO.ProgressBar1.Refresh()
-        m_bytesreieved = e.BytesReceived
+        m_bytesreceived = e.BytesReceived
     End Sub
 
-    Private Sub wc_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles WC_Async.DownloadFileCompleted
+    Private Sub WC_Async_DownloadFileCompleted(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs) Handles WC_Async.DownloadFileCompleted
         m_download_error = e.Error IsNot Nothing
         m_download_ready = True
         fct_write_to_file(m_protfile, vbCrLf + If(m_download_error, "ERROR Download: " + e.Error.Message, "Download complete"), True)
@@ -346,7 +346,6 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
 
         If System.IO.File.Exists(t_path) Then
             Dim t_login As String = ""
-            Dim t_error As String = ""
 
             Cursor.Current = Cursors.WaitCursor
 
@@ -357,7 +356,7 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
             End Try
 
             Dim psi As ProcessStartInfo = New ProcessStartInfo()
-            psi.FileName = Application.StartupPath + "\DORDAROStart.exe"
+            psi.FileName = t_path
             psi.Arguments = t_login
             psi.WindowStyle = ProcessWindowStyle.Hidden
 
@@ -380,20 +379,11 @@ ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As UInteger) As Boolean
         Dim t_path As String = Application.StartupPath + "\JALNODOR.exe"
 
         If System.IO.File.Exists(t_path) Then
-            Dim t_login As String = ""
-            Dim t_error As String = ""
-
             Cursor.Current = Cursors.WaitCursor
 
-            Try
-                t_login = m_startparam
-            Catch ex As Exception
-
-            End Try
-
             Dim psi As ProcessStartInfo = New ProcessStartInfo()
-            psi.FileName = Application.StartupPath + "\JALNODOR.exe"
-            psi.Arguments = t_login
+            psi.FileName = t_path
+            psi.Arguments = m_startparam
             psi.WindowStyle = ProcessWindowStyle.Hidden
 
             Try
