@@ -151,7 +151,7 @@ Public Class DORDARO
 
             fct_write_to_file(m_protfile, "Starting JALNODOR Updatemanager", True)
 
-            DGV_intitialize()
+            DGV_initialize()
 
             RB_install.Enabled = False
             Me.RB_abort.Enabled = False
@@ -234,7 +234,7 @@ Public Class DORDARO
             Dim month_numeric = fct_get_date_numeric(month)
             Dim m_subpath As String = month_numeric.ToString
             Dim m_backuppath As String = m_path_backup & m_subpath & "\"
-            Dim m_backupfile As String = "JALNODOR_Backup_" & CStr(m_subpath) & "_" & CStr(Now.ToString("HHmmss")).ToString & ".zip"
+            Dim m_backupfile As String = "JALNODOR_Backup_" & m_subpath & "_" & Now.ToString("HHmmss") & ".zip"
 
             fct_write_to_file(m_protfile, vbCrLf & "Creating Backup", True)
             Label1.Text = "Erstelle Backup..."
@@ -316,9 +316,6 @@ Public Class DORDARO
 
                             'Updatemanager neustarten, wenn er neu installiert wurde
                             If m_type = "UM" Then
-                                Try
-                                Catch ex As Exception
-                                End Try
                                 fct_restart()
                                 End
                             End If
@@ -391,7 +388,7 @@ Public Class DORDARO
                         Exit For
                     End If
                 End If
-                Dim update_result As Boolean = fct_get_updates(t_entry)
+                fct_get_updates(t_entry)
             Next
 
             fct_write_to_file(m_protfile, "Updates found: " & m_updates.Count.ToString, True)
@@ -503,7 +500,7 @@ Public Class DORDARO
 
 
         Try
-            'webresponse auswerten, erste Ebene: vor allem 5 > 2 und 5 < 0
+            'webresponse auswerten
             Dim start As Integer = 0
             Dim ende As Integer = 0
 
@@ -515,11 +512,6 @@ Public Class DORDARO
                     ende = InStr(start, t_webresponse, "/""")
                     If ende > 0 Then
                         Dim founddir As String = Mid(t_webresponse, start + 6, ende - start - 6)
-                        'Entry feststellen
-
-                        If t_entry.type = "BACKUP" Or t_entry.type = "HELP" Then
-                            t_entry.type = t_entry.type
-                        End If
 
                         fct_write_to_file(m_protfile, "Found Update: " & founddir, True)
 
@@ -576,7 +568,7 @@ Public Class DORDARO
         '----------------------------------------------------------------------------------------------------------
 
         Try
-            'webresponse auswerten, erste Ebene: vor allem 5 > 2 und 5 < 0
+            'webresponse auswerten
             Dim start As Integer = 0
             Dim ende As Integer = 0
 
@@ -604,12 +596,12 @@ Public Class DORDARO
                         m_build_date = m_buildpart(1)
                     End If
 
-                    Dim go As Integer = fct_get_date_numeric(m_build_date)
+                    Dim m_build_date_numeric As Integer = fct_get_date_numeric(m_build_date)
 
                     fct_write_to_file(m_protfile, "Found Update Build: " & m_build_date, True)
 
                     'hier prüfen, ob der folder größer als build ist
-                    If go > t_entry.build_date_numeric Then
+                    If m_build_date_numeric > t_entry.build_date_numeric Then
                         fct_get_folder_files(founddir, m_build, (t_folder & "/" & founddir), t_folder, t_entry)
                     Else
                         fct_write_to_file(m_protfile, "  -> not relevant", True)
@@ -657,7 +649,7 @@ Public Class DORDARO
 
 
         Try
-            'webresponse auswerten, erste Ebene: vor allem 5 > 2 und 5 < 0
+            'webresponse auswerten
             Dim start As Integer = 0
             Dim ende As Integer = 0
 
@@ -672,7 +664,7 @@ Public Class DORDARO
                     t_build = m_buildpart(1)
                 End If
 
-                Dim go As Integer = fct_get_date_numeric(m_build_date)
+                Dim m_build_date_numeric As Integer = fct_get_date_numeric(m_build_date)
 
                 Dim add As Boolean = True
                 'Hinzufügen das Updates in selbe version aber neueres datum
@@ -683,15 +675,15 @@ Public Class DORDARO
                                                    End Function)
                 If Not m_update_list Is Nothing Then
                     'prüfen, ob neue version vorliegt
-                    If fct_compare_Version(t_updatetype.version, m_update_list.version) = True And m_update_list.build_date_numeric <= go Then
+                    If fct_compare_Version(t_updatetype.version, m_update_list.version) = True And m_update_list.build_date_numeric <= m_build_date_numeric Then
                         m_updates.Remove(m_update_list)
                         add = True
-                    ElseIf fct_compare_Version(t_updatetype.version, m_update_list.version) = True And m_update_list.build_date_numeric > go Then
+                    ElseIf fct_compare_Version(t_updatetype.version, m_update_list.version) = True And m_update_list.build_date_numeric > m_build_date_numeric Then
                         add = False
                     End If
                 Else
                     'I update typlist
-                    If fct_compare_Version(t_updatetype.version, t_version) = True And t_updatetype.build_date_numeric > go Then
+                    If fct_compare_Version(t_updatetype.version, t_version) = True And t_updatetype.build_date_numeric > m_build_date_numeric Then
                         add = False
                     End If
                 End If
@@ -703,8 +695,8 @@ Public Class DORDARO
                     m_update.title = t_updatetype.title
                     m_update.version = t_version
                     m_update.build = t_build
-                    m_update.build_date_numeric = go
-                    m_update.filedate = Mid(go.ToString, 7, 2) & "." & Mid(go.ToString, 5, 2) & "." & Mid(go.ToString, 1, 4)
+                    m_update.build_date_numeric = m_build_date_numeric
+                    m_update.filedate = Mid(m_build_date_numeric.ToString, 7, 2) & "." & Mid(m_build_date_numeric.ToString, 5, 2) & "." & Mid(m_build_date_numeric.ToString, 1, 4)
 
                     m_update.URL = t_updatetype.URL & t_folder & "/" & t_updatetype.ZIPFile
 
@@ -780,7 +772,7 @@ Public Class DORDARO
                     'Link
                     node = doc.SelectSingleNode("//state/Link")
                     If node IsNot Nothing AndAlso node.InnerText <> "" Then
-                        ret.URL = CStr(node.InnerText)
+                        ret.URL = node.InnerText
                     End If
 
                 End If
@@ -817,125 +809,125 @@ Public Class DORDARO
 
     Public Sub fct_set_updatelist()
 
-        'here the firmware entries created
+        'here the update categories are created
         '------------------------------------------------------------------------------------------------------------
         Try
             m_updatetypelist.Clear()
-            Dim newFW As New m_updatetype
+            Dim newCategory As New m_updatetype
 
-            newFW.type = "UM"
-            newFW.title = "Updatemanager"
-            newFW.URL = m_URLServer & "download/DORDARO/"
-            newFW.filename = "DORDARO.EXE"
-            If IO.File.Exists(m_path & newFW.filename) Then
-                newFW.filedate = CType(IO.File.GetLastWriteTime(m_path & newFW.filename), Date).ToString(m_dateformat)
-                newFW.version = get_File_Version(m_path & newFW.filename)
+            newCategory.type = "UM"
+            newCategory.title = "Updatemanager"
+            newCategory.URL = m_URLServer & "download/DORDARO/"
+            newCategory.filename = "DORDARO.EXE"
+            If IO.File.Exists(m_path & newCategory.filename) Then
+                newCategory.filedate = IO.File.GetLastWriteTime(m_path & newCategory.filename).ToString(m_dateformat)
+                newCategory.version = get_File_Version(m_path & newCategory.filename)
             Else
-                newFW.filedate = "01.01.1900"
-                newFW.version = "1.0.0"
+                newCategory.filedate = "01.01.1900"
+                newCategory.version = "1.0.0"
             End If
-            If newFW.filedate = "" Then newFW.filedate = "01.01.1900"
-            If newFW.version = "" Then newFW.version = "1.0.0"
+            If newCategory.filedate = "" Then newCategory.filedate = "01.01.1900"
+            If newCategory.version = "" Then newCategory.version = "1.0.0"
 
             'vor dem durchsuchen, das build datum numeraisch machen
-            newFW.build_date_numeric = fct_get_date_numeric(newFW.filedate)
+            newCategory.build_date_numeric = fct_get_date_numeric(newCategory.filedate)
 
-            newFW.ZIPFile = "DORDARO.zip"
+            newCategory.ZIPFile = "DORDARO.zip"
 
-            newFW.prio = True
-            m_updatetypelist.Add(newFW)
+            newCategory.prio = True
+            m_updatetypelist.Add(newCategory)
 
-            newFW = New m_updatetype
-            newFW.type = "JALNODOR"
-            newFW.title = "JALNODOR"
-            newFW.URL = m_URLServer & "download/JALNODOR/"
-            newFW.filename = "JALNODOR.EXE"
-            If IO.File.Exists(m_path & newFW.filename) Then
-                newFW.filedate = CType(IO.File.GetLastWriteTime(m_path & newFW.filename), Date).ToString(m_dateformat)
-                newFW.version = get_File_Version(m_path & newFW.filename)
+            newCategory = New m_updatetype
+            newCategory.type = "JALNODOR"
+            newCategory.title = "JALNODOR"
+            newCategory.URL = m_URLServer & "download/JALNODOR/"
+            newCategory.filename = "JALNODOR.EXE"
+            If IO.File.Exists(m_path & newCategory.filename) Then
+                newCategory.filedate = IO.File.GetLastWriteTime(m_path & newCategory.filename).ToString(m_dateformat)
+                newCategory.version = get_File_Version(m_path & newCategory.filename)
             Else
-                newFW.filedate = "01.01.1900"
-                newFW.version = "1.0.0"
+                newCategory.filedate = "01.01.1900"
+                newCategory.version = "1.0.0"
             End If
-            If newFW.filedate = "" Then newFW.filedate = "01.01.1900"
-            If newFW.version = "" Then newFW.version = "1.0.0"
+            If newCategory.filedate = "" Then newCategory.filedate = "01.01.1900"
+            If newCategory.version = "" Then newCategory.version = "1.0.0"
 
             'vor dem durchsuchen, das build datum numeraisch machen
-            newFW.build_date_numeric = fct_get_date_numeric(newFW.filedate)
+            newCategory.build_date_numeric = fct_get_date_numeric(newCategory.filedate)
 
-            newFW.ZIPFile = "JALNODOR.zip"
+            newCategory.ZIPFile = "JALNODOR.zip"
 
-            newFW.prio = False
-            m_updatetypelist.Add(newFW)
+            newCategory.prio = False
+            m_updatetypelist.Add(newCategory)
 
-            newFW = New m_updatetype
-            newFW.type = "AT"
-            newFW.title = "Admintool"
-            newFW.URL = m_URLServer & "download/JALNODOR_ADMINTOOL/"
-            newFW.filename = "JALNODOR ADMINTOOL.EXE"
-            If IO.File.Exists(m_path & newFW.filename) Then
-                newFW.filedate = CType(IO.File.GetLastWriteTime(m_path & newFW.filename), Date).ToString(m_dateformat)
-                newFW.version = get_File_Version(m_path & newFW.filename)
+            newCategory = New m_updatetype
+            newCategory.type = "AT"
+            newCategory.title = "Admintool"
+            newCategory.URL = m_URLServer & "download/JALNODOR_ADMINTOOL/"
+            newCategory.filename = "JALNODOR ADMINTOOL.EXE"
+            If IO.File.Exists(m_path & newCategory.filename) Then
+                newCategory.filedate = IO.File.GetLastWriteTime(m_path & newCategory.filename).ToString(m_dateformat)
+                newCategory.version = get_File_Version(m_path & newCategory.filename)
             Else
-                newFW.filedate = "01.01.1900"
-                newFW.version = "1.0.0"
+                newCategory.filedate = "01.01.1900"
+                newCategory.version = "1.0.0"
             End If
-            If newFW.filedate = "" Then newFW.filedate = "01.01.1900"
-            If newFW.version = "" Then newFW.version = "1.0.0"
+            If newCategory.filedate = "" Then newCategory.filedate = "01.01.1900"
+            If newCategory.version = "" Then newCategory.version = "1.0.0"
 
             'vor dem durchsuchen, das build datum numeraisch machen
-            newFW.build_date_numeric = fct_get_date_numeric(newFW.filedate)
+            newCategory.build_date_numeric = fct_get_date_numeric(newCategory.filedate)
 
-            newFW.ZIPFile = "JALNODOR_ADMINTOOL.zip"
+            newCategory.ZIPFile = "JALNODOR_ADMINTOOL.zip"
 
-            newFW.prio = False
-            m_updatetypelist.Add(newFW)
+            newCategory.prio = False
+            m_updatetypelist.Add(newCategory)
 
-            newFW = New m_updatetype
-            newFW.type = "BACKUP"
-            newFW.title = "Backup"
-            newFW.URL = m_URLServer & "download/JALNODOR_BACKUP/"
-            newFW.filename = "JALNODOR_BACKUP.EXE"
-            If IO.File.Exists(m_path & newFW.filename) Then
-                newFW.filedate = CType(IO.File.GetLastWriteTime(m_path & newFW.filename), Date).ToString(m_dateformat)
-                newFW.version = get_File_Version(m_path & newFW.filename)
+            newCategory = New m_updatetype
+            newCategory.type = "BACKUP"
+            newCategory.title = "Backup"
+            newCategory.URL = m_URLServer & "download/JALNODOR_BACKUP/"
+            newCategory.filename = "JALNODOR_BACKUP.EXE"
+            If IO.File.Exists(m_path & newCategory.filename) Then
+                newCategory.filedate = IO.File.GetLastWriteTime(m_path & newCategory.filename).ToString(m_dateformat)
+                newCategory.version = get_File_Version(m_path & newCategory.filename)
             Else
-                newFW.filedate = "01.01.1900"
-                newFW.version = "1.0.0"
+                newCategory.filedate = "01.01.1900"
+                newCategory.version = "1.0.0"
             End If
-            If newFW.filedate = "" Then newFW.filedate = "01.01.1900"
-            If newFW.version = "" Then newFW.version = "1.0.0"
+            If newCategory.filedate = "" Then newCategory.filedate = "01.01.1900"
+            If newCategory.version = "" Then newCategory.version = "1.0.0"
 
             'vor dem durchsuchen, das build datum numeraisch machen
-            newFW.build_date_numeric = fct_get_date_numeric(newFW.filedate)
+            newCategory.build_date_numeric = fct_get_date_numeric(newCategory.filedate)
 
-            newFW.ZIPFile = "JALNODOR_BACKUP.zip"
+            newCategory.ZIPFile = "JALNODOR_BACKUP.zip"
 
-            newFW.prio = False
-            m_updatetypelist.Add(newFW)
+            newCategory.prio = False
+            m_updatetypelist.Add(newCategory)
 
-            newFW = New m_updatetype
-            newFW.type = "HELP"
-            newFW.title = "Hilfe"
-            newFW.URL = m_URLServer & "download/JALNODOR_ONLINEHILFE/"
-            newFW.filename = "KS1HELP.CHM"
-            If IO.File.Exists(m_path & newFW.filename) Then
-                newFW.filedate = CType(IO.File.GetLastWriteTime(m_path & newFW.filename), Date).ToString(m_dateformat)
-                newFW.version = get_File_Version(m_path & newFW.filename)
+            newCategory = New m_updatetype
+            newCategory.type = "HELP"
+            newCategory.title = "Hilfe"
+            newCategory.URL = m_URLServer & "download/JALNODOR_ONLINEHILFE/"
+            newCategory.filename = "KS1HELP.CHM"
+            If IO.File.Exists(m_path & newCategory.filename) Then
+                newCategory.filedate = IO.File.GetLastWriteTime(m_path & newCategory.filename).ToString(m_dateformat)
+                newCategory.version = get_File_Version(m_path & newCategory.filename)
             Else
-                newFW.filedate = "01.01.1900"
-                newFW.version = "1.0.0"
+                newCategory.filedate = "01.01.1900"
+                newCategory.version = "1.0.0"
             End If
-            If newFW.filedate = "" Then newFW.filedate = "01.01.1900"
-            If newFW.version = "" Then newFW.version = "1.0.0"
+            If newCategory.filedate = "" Then newCategory.filedate = "01.01.1900"
+            If newCategory.version = "" Then newCategory.version = "1.0.0"
 
             'vor dem durchsuchen, das build datum numeraisch machen
-            newFW.build_date_numeric = fct_get_date_numeric(newFW.filedate)
+            newCategory.build_date_numeric = fct_get_date_numeric(newCategory.filedate)
 
-            newFW.ZIPFile = "JALNODOR_HELP.zip"
-            newFW.prio = False
+            newCategory.ZIPFile = "JALNODOR_HELP.zip"
+            newCategory.prio = False
 
-            m_updatetypelist.Add(newFW)
+            m_updatetypelist.Add(newCategory)
 
         Catch ex As Exception
         End Try
@@ -943,7 +935,7 @@ Public Class DORDARO
     End Sub
 
 
-    Private Sub DGV_intitialize()
+    Private Sub DGV_initialize()
 
         Dim CField As New DataGridViewCheckBoxColumn
         CField.Name = "check"
