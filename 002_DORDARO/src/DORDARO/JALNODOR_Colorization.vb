@@ -278,10 +278,6 @@ Public Class JALNODOR_Colorization
         Form.BackColor = lv_backgroundColor
 
         Try
-        Catch ex As Exception
-        End Try
-
-        Try
             If Form.HasChildren Then
                 InkControl(Form)
             End If
@@ -508,25 +504,25 @@ Public Class JALNODOR_Colorization
             ' TabActiveText, TabNorth and TabSouth win over the earlier ones.
             Case RibbonTheme.modern
                 Dim emphasis As Color = Color.FromArgb(241, 241, 241)
-                Dim netural As Color = emphasis
+                Dim neutral As Color = emphasis
                 Dim shade As Color = emphasis
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ReadThemeXmlFile(My.Resources.JALNODOR_White.ToString)
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ReadThemeXmlFile(My.Resources.JALNODOR_White.ToString)
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.RibbonBackground = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.RibbonBackground = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabContentNorth = emphasis
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabContentSouth = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabContentSouth = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.SeparatorDark = shade
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelBackgroundSelected = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackground = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelBackgroundSelected = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackground = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelText = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelDarkBorder = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelLightBorder = emphasis
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackgroundSelected = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.SeparatorLight = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackgroundSelected = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.SeparatorLight = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabActiveText = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabGlow = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabNorth = emphasis
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabSouth = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabSouth = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.FormBorder = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabActiveText = CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabText
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabNorth = emphasis
@@ -534,33 +530,33 @@ Public Class JALNODOR_Colorization
             Case RibbonTheme.custom
 
                 Dim emphasis As Color = lv_headerColor
-                Dim netural As Color = emphasis
+                Dim neutral As Color = emphasis
                 Dim shade As Color = emphasis
                 ' The theme file is loaded first because every assignment after it overwrites what
                 ' the file set. Moving the load below them would undo the custom colours.
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ReadThemeXmlFile(My.Resources.JALNODOR_White.ToString)
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.RibbonBackground = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.RibbonBackground = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabContentNorth = emphasis
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabContentSouth = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabContentSouth = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.SeparatorDark = shade
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelBackgroundSelected = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackground = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelBackgroundSelected = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackground = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelText = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelDarkBorder = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelLightBorder = emphasis
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackgroundSelected = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.SeparatorLight = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackgroundSelected = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.SeparatorLight = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabActiveText = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabGlow = shade
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabNorth = emphasis
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabSouth = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabSouth = neutral
 
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.FormBorder = shade
 
                 ' Weighted brightness of the header colour picks black or white ribbon text. For
                 ' (0,120,215): sqrt(0.589*14400 + 0.114*46225) is about 117, which is below 135,
                 ' so the text is white. For white it is about 255, so the text is black.
-                Dim brightness As Integer = Math.Sqrt((0.299 * netural.R ^ 2) + (0.589 * netural.G ^ 2) + (0.114 * netural.B ^ 2))
+                Dim brightness As Integer = Math.Sqrt((0.299 * neutral.R ^ 2) + (0.589 * neutral.G ^ 2) + (0.114 * neutral.B ^ 2))
                 Dim textcolor As Color
                 Dim textcolor2 As Color
                 If brightness < 135 Then
@@ -573,12 +569,12 @@ Public Class JALNODOR_Colorization
 
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.Text = textcolor
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelText = textcolor
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackground = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackgroundSelected = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ButtonSelectedBgOut = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ButtonSelectedGlossyNorth = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ButtonCheckedBgOut = netural
-                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ButtonCheckedBgCenter = netural
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackground = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.PanelTextBackgroundSelected = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ButtonSelectedBgOut = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ButtonSelectedGlossyNorth = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ButtonCheckedBgOut = neutral
+                CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.ButtonCheckedBgCenter = neutral
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.DropDownBg = emphasis
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.DropDownImageBg = emphasis
                 CType(RibbonBar.Renderer, System.Windows.Forms.RibbonProfessionalRenderer).ColorTable.TabActiveText = textcolor
@@ -618,7 +614,7 @@ Public Class JALNODOR_Colorization
         Return Color.FromArgb(R, G, B)
     End Function
 
-    ' Evenhandler
+    ' Eventhandler
     Public Sub ComboMouseWheelHandler(ByVal sender As Object, ByVal e As EventArgs)
         Try
             ' Mark the event as handled, so the default Mouse Wheel 
@@ -629,7 +625,7 @@ Public Class JALNODOR_Colorization
         End Try
 
     End Sub
-    ' Evenhandler 2
+    ' Eventhandler 2
     Public Sub ComboDrawItemHandler(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawItemEventArgs)
         Try
         Catch ex As Exception
