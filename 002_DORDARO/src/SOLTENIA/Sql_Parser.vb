@@ -110,7 +110,6 @@ Public Class SQL_Parser
             ' parenthesis. The depth counter therefore starts at 1, and the first read is at i +
             ' 10, the first character of the condition.
             SQLString = Left(SQLString, i - 1) & "CASE WHEN " & Mid(SQLString, i + 4)
-            lv_pos = i + 9
             lv_zaehler_klammer = 1
             lv_zaehler_Komma = 0
             lv_Zchn = "@"
@@ -168,7 +167,6 @@ Public Class SQL_Parser
             ' "INSTR" becomes "CHARINDEX" and the parenthesis is kept, so "CHARINDEX(" spans i to
             ' i + 9 and the scan starts at i + 10.
             SQLString = Left(SQLString, i - 1) & "CHARINDEX" & Mid(SQLString, i + 5)
-            lv_pos = i + 9
             lv_zaehler_klammer = 1
             lv_zaehler_Komma = 0
             lv_Zchn = "@"
@@ -188,7 +186,6 @@ Public Class SQL_Parser
                     If lv_zaehler_Komma = 1 Then
                         Temp_string2 = Left(temp_string, Len(temp_string) - 1)
                         temp_string = ""
-                        Dim y As Integer = lv_pos - 1
                     End If
                 End If
             Loop
@@ -219,7 +216,6 @@ Public Class SQL_Parser
         i = InStr(UCase(SQLString), "CDATE(")
         Do While i > 0
             SQLString = Left(SQLString, i - 1) & "CAST" & Mid(SQLString, i + 5)
-            lv_pos = i + 4
             lv_zaehler_klammer = 1
             lv_zaehler_Komma = 0
             lv_Zchn = "@"
@@ -259,7 +255,6 @@ Public Class SQL_Parser
             ' Removing "ISNULL(" (7 characters) leaves i on the first character of the argument.
             ' The name is gone from the text, so the next search can restart at the beginning.
             SQLString = Left(SQLString, i - 1) & Mid(SQLString, i + 7)
-            lv_pos = i - 1
             Dim lv_NOT As String = ""
             ' Only the five characters before the call are looked at. Mid$ raises an error when its
             ' start is below 1. So when the call begins within the first five characters, this line

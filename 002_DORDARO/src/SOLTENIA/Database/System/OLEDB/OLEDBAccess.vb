@@ -963,7 +963,7 @@ Public Class OLEDBAccess
     ' *** Fügt mehrere SQL-Statements zusammen, um sie einfacher abzusetzen
     ' *** Die Befehle werden durch einen Strichpunkt (;) getrennt
     Public Function ExecuteSQLStaple(ByVal strSQL As String) As DBTypes(Of Boolean)
-        Dim retkT As New DBTypes(Of Boolean)
+        Dim retTotal As New DBTypes(Of Boolean)
         Try
             If InStr(strSQL, ";") = 0 Then
                 strSQL = strSQL & ";"
@@ -973,8 +973,8 @@ Public Class OLEDBAccess
                 Try
                     If strsp.Trim <> "" Then
                         Dim retrn As DBTypes(Of Boolean) = ExecuteSQLNonQuery(strsp, True, False)
-                        If retrn.ISOpOK = True Then retkT.ISOpOK = True
-                        retkT.GetRows += retrn.GetRows
+                        If retrn.ISOpOK = True Then retTotal.ISOpOK = True
+                        retTotal.GetRows += retrn.GetRows
                     End If
                 Catch ex As Exception
 
@@ -983,11 +983,11 @@ Public Class OLEDBAccess
         Catch ex As Exception
 
         End Try
-        Return retkT
+        Return retTotal
     End Function
 
     Public Function ExecuteScalar(ByVal strSQL As String) As Object
-        Dim objRneturn As Object = Nothing
+        Dim objReturn As Object = Nothing
 
         Try
             ' 20131009 ++ zus. Parser zur Umwandlung von Access-SQL in SQLServer-SQL verwenden
@@ -1000,7 +1000,7 @@ Public Class OLEDBAccess
                 Else
                     OpenDBConnection()
                 End If
-                objRneturn = SqlCommand.ExecuteScalar()
+                objReturn = SqlCommand.ExecuteScalar()
 
                 If m_Transaction_Open = False Then CloseDBConnection()
             End Using
@@ -1008,7 +1008,7 @@ Public Class OLEDBAccess
             Debug.WriteLine(ex.Message)
             MsgBox(ex.Message)
         End Try
-        Return objRneturn
+        Return objReturn
     End Function
 
     Public Function BuildConnectionString(ByVal strDataSourceName As String,
