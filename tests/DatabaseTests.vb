@@ -3,8 +3,8 @@ Imports DORDARO
 Imports SOLTENIA
 Imports SOLTENIA.Database.System.OLEDB
 
-'Jobs 3, 4 and 11: theme colours from KS1ini, the start without arguments, SOLTENIA's OLEDBAccess
-'and SQL_Parser, over the OleDb stand-in
+'Theme colours from KS1ini, the start without arguments, SOLTENIA's OLEDBAccess and SQL_Parser,
+'over the OleDb stand-in
 Public Class DatabaseTests
 
     <Fact>

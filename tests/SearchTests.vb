@@ -1,7 +1,7 @@
 Imports System.Text
 
-'Jobs 5 to 9: search, abort, install, background mode, closing, against the
-'update server stand-in on a tree each test lays out
+'Search, abort, install, background mode, closing, against the update server stand-in on a tree
+'each test lays out
 Public Class SearchTests
     Private Shared Function Bytes(ByVal text As String) As Byte()
         Return Encoding.UTF8.GetBytes(text)

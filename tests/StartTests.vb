@@ -1,4 +1,4 @@
-'Job 1 (DORDAROStart) and job 2 (DORDARO started by JALNODOR with its arguments)
+'DORDAROStart, and DORDARO started by JALNODOR with its arguments
 Public Class StartTests
 
     <Fact>
