@@ -18,8 +18,6 @@ Public Class SQL_Parser
         ElseIf ConnectString.ToUpper.Contains("MySQL".ToUpper) Then
             lv_DBType = "MYSQL"
         End If
-        If connectiontype = "archiv" Then
-        End If
         ' A text connection overrides whatever type was found above.
         If connectiontype = "text" Then
             lv_DBType = "DTEXT.MDB"
