@@ -11,6 +11,17 @@ Public Class SearchTests
         Return File.ReadAllBytes(Path.Combine(Install.Build, "stubs/JALNODOR.exe"))
     End Function
 
+    'An installation whose server holds an update in each of the five categories, so that a search
+    'runs long enough to be acted on while it runs
+    Private Shared Function ServedInAllCategories() As Install
+        Dim i As New Install
+        For Each category In {"DORDARO", "JALNODOR", "JALNODOR_ADMINTOOL", "JALNODOR_BACKUP", "JALNODOR_ONLINEHILFE"}
+            i.AddUpdate(category, "9.0.0", "Build_01.12.2026", "<p>all</p>", "x.zip", "x", Bytes("x"))
+        Next
+        i.Serve()
+        Return i
+    End Function
+
     <Fact>
     Public Sub The_search_lists_the_updates_released_to_the_client()
         Dim i As New Install
@@ -45,11 +56,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub Abbrechen_confirmed_stops_the_search()
-        Dim i As New Install
-        For Each category In {"DORDARO", "JALNODOR", "JALNODOR_ADMINTOOL", "JALNODOR_BACKUP", "JALNODOR_ONLINEHILFE"}
-            i.AddUpdate(category, "9.0.0", "Build_01.12.2026", "<p>all</p>", "x.zip", "x", Bytes("x"))
-        Next
-        i.Serve()
+        Dim i = ServedInAllCategories()
         Dim log = i.Host("DORDARO.exe", Install.Args(), "busy", "!click:Abbrechen", "wait:Updates found", "dump", "exit")
         i.StopServer()
         Assert.Contains("MSG Möchten Sie wirklich abbrechen?", log)
@@ -116,11 +123,7 @@ Public Class SearchTests
 
     <Fact>
     Public Sub Closing_is_refused_while_the_search_runs_and_Beenden_ends_afterwards()
-        Dim i As New Install
-        For Each category In {"DORDARO", "JALNODOR", "JALNODOR_ADMINTOOL", "JALNODOR_BACKUP", "JALNODOR_ONLINEHILFE"}
-            i.AddUpdate(category, "9.0.0", "Build_01.12.2026", "<p>all</p>", "x.zip", "x", Bytes("x"))
-        Next
-        i.Serve()
+        Dim i = ServedInAllCategories()
         Dim log = i.Host("DORDARO.exe", Install.Args(), "busy", "!close", "!menu:Beenden", "wait:Updates found", "dump", "menu:Beenden", "dump")
         i.StopServer()
         Assert.Single(log.Where(Function(l) l.StartsWith("FORM DORDARO visible=True")))
